@@ -1,0 +1,8 @@
+namespace GalsaVio.Office2003
+{
+	/// <summary>
+	/// Where plugin commands are placed: a button, a command bar or a menu.
+	/// </summary>
+	public enum PlugsPlace { Button, Bar, Menu};
+
+}
