@@ -103,6 +103,40 @@ namespace GalsaVio.Office2003
 			return null;      
 		}
 
+		/// <summary>
+		/// Takes the host and the plugins control: the plugin's button is put into the control (one
+		/// that carries its tag is reused). Null for both lets go of the host and the button.
+		/// </summary>
+		public virtual void InitializePlugin(object App, Microsoft.Office.Core.CommandBarControl Menu)
+		{
+			oApp = App;
+			oMenu = Menu;
+			if (App == null || Menu == null)
+			{
+				Menu_Item = null;
+				return;
+			}
+			appName = App.GetType().InvokeMember("Name",BindingFlags.GetProperty,null,App,null).ToString();
+			Microsoft.Office.Core.CommandBarControls ctrls = ((Microsoft.Office.Core.CommandBarPopup)Menu).Controls;
+			Menu_Item = (Microsoft.Office.Core.CommandBarButton)GetControlByTag(ctrls,aTag);
+			if (Menu_Item == null)
+				Menu_Item = (Microsoft.Office.Core.CommandBarButton)ctrls.Add(
+					Microsoft.Office.Core.MsoControlType.msoControlButton,System.Reflection.Missing.Value,
+					System.Reflection.Missing.Value,System.Reflection.Missing.Value,true);
+			Menu_Item.Caption = Name;
+			Menu_Item.Tag = aTag;
+			Menu_Item.TooltipText = Description;
+			Menu_Item.Click += new Microsoft.Office.Core._CommandBarButtonEvents_ClickEventHandler(OnOpenItem);
+		}
+
+		protected virtual void SaveConfig()
+		{
+		}
+
+		protected virtual void RestoreConfig()
+		{
+		}
+
 		public virtual void OnOpenItem(Microsoft.Office.Core.CommandBarButton anItem, ref bool cancel)
 		{
 			DoAction();

@@ -257,6 +257,62 @@ namespace GalsaVio.Office2003
 			}
 		}
 
+		/// <summary>
+		/// Builds the plugins control where DeployPlugins says: a popup on the standard bar
+		/// (Button), on a bar of its own (Bar) or on the menu bar (Menu), with the Configure button
+		/// in it. Returns whether the control stands.
+		/// </summary>
+		private bool CreatePluginsMenuControl()
+		{
+			CommandBar place = StdBar;
+			string caption = PluginsButtonName;
+			try
+			{
+				switch (DeployPlugins)
+				{
+					case PlugsPlace.Bar:
+						try
+						{
+							pluginsBar = applicationCommandBars[PluginsBarName];
+						}
+						catch
+						{
+							pluginsBar = applicationCommandBars.Add(PluginsBarName, MsoBarPosition.msoBarTop, omissing, true);
+						}
+						pluginsBar.Visible = true;
+						place = pluginsBar;
+						break;
+					case PlugsPlace.Menu:
+						place = applicationCommandBars.ActiveMenuBar;
+						caption = LocalMenuTitle;
+						break;
+				}
+				pluginsMenu = GetControlByTag(place, pluginsMenuTag);
+				if (pluginsMenu == null)
+				{
+					pluginsMenu = place.Controls.Add(MsoControlType.msoControlPopup, omissing, omissing, omissing, true);
+				}
+				pluginsMenu.Caption = caption;
+				pluginsMenu.Tag = pluginsMenuTag;
+				pluginsMenu.Visible = true;
+
+				ConfigureButton = (CommandBarButton)GetControlByTag(((CommandBarPopup)pluginsMenu).Controls, configureButtonTag);
+				if (ConfigureButton == null)
+				{
+					ConfigureButton = (CommandBarButton)((CommandBarPopup)pluginsMenu).Controls.Add(MsoControlType.msoControlButton, omissing, omissing, omissing, true);
+					ConfigureButton.Click += new _CommandBarButtonEvents_ClickEventHandler(ConfigureButton_Click);
+				}
+				ConfigureButton.Caption = "&Configure";
+				ConfigureButton.Tag = configureButtonTag;
+			}
+			catch (Exception ex)
+			{
+				MessageBox.Show(ex.Message, "Plugins control");
+				pluginsMenu = null;
+			}
+			return pluginsMenu != null;
+		}
+
 		public object App
 		{
 			set

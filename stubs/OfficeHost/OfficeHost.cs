@@ -1,0 +1,318 @@
+// Stand-in for the Office host program (Word, Excel or Outlook): builds the application object,
+// starts the add-in that carries a ProgId and reads typed commands until "quit". Windows that
+// the add-in opens are printed; "press", "select" and "set" stand for the user's hand on them.
+using System;
+using System.Collections;
+using System.ComponentModel;
+using System.Reflection;
+using System.Runtime.InteropServices;
+using System.Threading;
+using System.Windows.Forms;
+using Extensibility;
+using Microsoft.Office.Core;
+
+namespace OfficeStandIn
+{
+	public class OfficeHost
+	{
+		private delegate void Command(string line);
+
+		private object app;
+		private IDTExtensibility2 addIn;
+		private Control invoker = new Control();
+		private ArrayList seen = new ArrayList();
+		/// <summary>Set when the host waits for the next command: the last one is done, or it opened a window.</summary>
+		private AutoResetEvent ready = new AutoResetEvent(false);
+
+		[STAThread]
+		public static int Main(string[] args)
+		{
+			if (args.Length < 3)
+			{
+				Console.WriteLine("usage: OfficeHost <Word|Excel|Outlook> <version> <add-in.dll>");
+				return 2;
+			}
+			new OfficeHost().Run(args[0], args[1], args[2]);
+			return 0;
+		}
+
+		private void Run(string appName, string version, string addInPath)
+		{
+			switch (appName.ToLower())
+			{
+				case "word": app = new Microsoft.Office.Interop.Word.Application(version); break;
+				case "excel": app = new Microsoft.Office.Interop.Excel.Application(version); break;
+				case "outlook": app = new Microsoft.Office.Interop.Outlook.Application(version); break;
+				default: throw new ArgumentException("unknown application " + appName);
+			}
+			foreach (Type type in Assembly.LoadFrom(addInPath).GetTypes())
+				if (type.IsDefined(typeof(ProgIdAttribute), false) && typeof(IDTExtensibility2).IsAssignableFrom(type))
+					addIn = (IDTExtensibility2)Activator.CreateInstance(type);
+
+			invoker.CreateControl();
+			System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer();
+			timer.Interval = 100;
+			timer.Tick += new EventHandler(PrintNewWindows);
+			timer.Start();
+			Thread reader = new Thread(new ThreadStart(ReadCommands));
+			reader.IsBackground = true;
+			reader.Start();
+
+			Array custom = new object[0];
+			Console.WriteLine("{0} {1} started", app.GetType().InvokeMember("Name", BindingFlags.GetProperty, null, app, null), version);
+			addIn.OnConnection(app, ext_ConnectMode.ext_cm_Startup, null, ref custom);
+			addIn.OnStartupComplete(ref custom);
+			ready.Set();
+			Application.Run();
+		}
+
+		private void ReadCommands()
+		{
+			string line;
+			while (ready.WaitOne() && (line = Console.ReadLine()) != null)
+				invoker.BeginInvoke(new Command(Execute), new object[] { line.Trim() });
+			invoker.BeginInvoke(new Command(Execute), new object[] { "quit" });
+		}
+
+		private void Execute(string line)
+		{
+			string verb = line.Split(' ')[0];
+			string rest = line.Substring(verb.Length).Trim();
+			try
+			{
+				switch (verb)
+				{
+					case "": break;
+					case "bars": PrintBars(); break;
+					case "click": Click(rest); break;
+					case "press": Press(rest); break;
+					case "select": Select(rest); break;
+					case "set": Set(rest); break;
+					case "show": PrintWindow(TopWindow()); break;
+					case "quit": Quit(); break;
+					default: Console.WriteLine("commands: bars, click CAPTION, press BUTTON, select NODE, set PROPERTY VALUE, show, quit"); break;
+				}
+			}
+			catch (Exception e)
+			{
+				Console.WriteLine("{0}: {1}", line, e.Message);
+			}
+			if (verb != "press")
+				ready.Set();
+		}
+
+		private void Quit()
+		{
+			Array custom = new object[0];
+			addIn.OnBeginShutdown(ref custom);
+			addIn.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, ref custom);
+			Console.WriteLine("quit");
+			Console.Out.Flush();
+			Environment.Exit(0);
+		}
+
+		/// <summary>The command bars of the application or, for Outlook, of its explorer.</summary>
+		private CommandBars Bars()
+		{
+			PropertyInfo bars = app.GetType().GetProperty("CommandBars");
+			if (bars != null)
+				return (CommandBars)bars.GetValue(app, null);
+			return ((Microsoft.Office.Interop.Outlook.Application)app).ActiveExplorer.CommandBars;
+		}
+
+		private void PrintBars()
+		{
+			foreach (CommandBar bar in Bars())
+			{
+				Console.WriteLine(bar.Name);
+				PrintControls(bar.Controls, "  ");
+			}
+		}
+
+		private void PrintControls(CommandBarControls controls, string indent)
+		{
+			foreach (CommandBarControl ctrl in controls)
+			{
+				Console.WriteLine("{0}{1} [{2}]", indent, ctrl.Caption, ctrl.Tag);
+				if (ctrl is CommandBarPopup)
+					PrintControls(((CommandBarPopup)ctrl).Controls, indent + "  ");
+			}
+		}
+
+		private void Click(string caption)
+		{
+			foreach (CommandBar bar in Bars())
+			{
+				CommandBarControl ctrl = Find(bar.Controls, caption);
+				if (ctrl != null)
+				{
+					ctrl.Execute();
+					return;
+				}
+			}
+			Console.WriteLine("no control " + caption);
+		}
+
+		private static CommandBarControl Find(CommandBarControls controls, string caption)
+		{
+			foreach (CommandBarControl ctrl in controls)
+			{
+				if (string.Compare(ctrl.Caption.Replace("&", ""), caption, true) == 0)
+					return ctrl;
+				if (ctrl is CommandBarPopup)
+				{
+					CommandBarControl found = Find(((CommandBarPopup)ctrl).Controls, caption);
+					if (found != null)
+						return found;
+				}
+			}
+			return null;
+		}
+
+		private Form TopWindow()
+		{
+			Form top = null;
+			foreach (Form form in Application.OpenForms)
+				if (form.Visible)
+					top = form;
+			if (top == null)
+				throw new InvalidOperationException("no window is open");
+			return top;
+		}
+
+		private void PrintNewWindows(object sender, EventArgs e)
+		{
+			ArrayList visible = new ArrayList();
+			foreach (Form form in Application.OpenForms)
+				if (form.Visible)
+				{
+					visible.Add(form);
+					if (!seen.Contains(form))
+					{
+						PrintWindow(form);
+						ready.Set();
+					}
+				}
+			seen = visible;
+		}
+
+		/// <summary>Prints a window: its title, its message, then its controls.</summary>
+		private void PrintWindow(Form form)
+		{
+			Console.WriteLine("[window] {0}", form.Text);
+			FieldInfo message = form.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance);
+			if (message != null)
+				Console.WriteLine("  {0}", message.GetValue(form));
+			PrintChildren(form, "  ");
+			Console.Out.Flush();
+		}
+
+		private void PrintChildren(Control parent, string indent)
+		{
+			foreach (Control ctrl in parent.Controls)
+			{
+				if (ctrl is TabPage || ctrl is Label || ctrl is CheckBox)
+					Console.WriteLine("{0}{1}: {2}", indent, ctrl.GetType().Name, ctrl.Text);
+				else if (ctrl is ButtonBase)
+					Console.WriteLine("{0}Button: {1}", indent, ctrl.Text);
+				else if (ctrl is TreeView)
+					foreach (TreeNode node in ((TreeView)ctrl).Nodes)
+						Console.WriteLine("{0}Node: {1}", indent, node.Text);
+				else if (ctrl is PropertyGrid && ((PropertyGrid)ctrl).SelectedObject != null)
+					foreach (PropertyDescriptor p in TypeDescriptor.GetProperties(((PropertyGrid)ctrl).SelectedObject))
+						if (p.IsBrowsable)
+							Console.WriteLine("{0}{1} = {2}", indent, p.DisplayName, p.Converter.ConvertToString(p.GetValue(((PropertyGrid)ctrl).SelectedObject)));
+				PrintChildren(ctrl, ctrl is TabPage ? indent + "  " : indent);
+			}
+		}
+
+		private void Press(string text)
+		{
+			Form form = null;
+			try
+			{
+				form = TopWindow();
+			}
+			catch (InvalidOperationException e)
+			{
+				Console.WriteLine(e.Message);
+				ready.Set();
+				return;
+			}
+			foreach (Control ctrl in AllControls(form))
+				if (ctrl is ButtonBase && string.Compare(ctrl.Text.Replace("&", ""), text, true) == 0)
+				{
+					Console.WriteLine("[{0}] {1} pressed", form.Text, ctrl.Text);
+					if (ctrl is Button)
+						((Button)ctrl).PerformClick();
+					else
+						((CheckBox)ctrl).Checked = !((CheckBox)ctrl).Checked;
+					// A button that closes its window hands on to the code that opened it.
+					if (form.DialogResult == DialogResult.None)
+						ready.Set();
+					return;
+				}
+			Console.WriteLine("no button " + text);
+			ready.Set();
+		}
+
+		/// <summary>Selects a tree node, or a list's entry, and brings its tab to the front.</summary>
+		private void Select(string text)
+		{
+			foreach (Control ctrl in AllControls(TopWindow()))
+			{
+				if (ctrl is TreeView)
+					foreach (TreeNode node in ((TreeView)ctrl).Nodes)
+						if (node.Text == text)
+						{
+							ShowTab(ctrl);
+							((TreeView)ctrl).SelectedNode = node;
+							return;
+						}
+			}
+			Console.WriteLine("nothing to select named " + text);
+		}
+
+		private static void ShowTab(Control ctrl)
+		{
+			for (Control c = ctrl; c != null; c = c.Parent)
+				if (c is TabPage)
+					((TabControl)c.Parent).SelectedTab = (TabPage)c;
+		}
+
+		/// <summary>Sets a property in the property grid on the front tab, as typing into it does.</summary>
+		private void Set(string rest)
+		{
+			string name = rest.Split(' ')[0];
+			string value = rest.Substring(name.Length).Trim();
+			foreach (Control ctrl in AllControls(TopWindow()))
+			{
+				PropertyGrid grid = ctrl as PropertyGrid;
+				if (grid == null || !grid.Visible || grid.SelectedObject == null)
+					continue;
+				PropertyDescriptor p = TypeDescriptor.GetProperties(grid.SelectedObject)[name];
+				if (p == null)
+					continue;
+				object old = p.GetValue(grid.SelectedObject);
+				p.SetValue(grid.SelectedObject, p.Converter.ConvertFromString(value));
+				grid.Refresh();
+				typeof(PropertyGrid).GetMethod("OnPropertyValueChanged", BindingFlags.NonPublic | BindingFlags.Instance)
+					.Invoke(grid, new object[] { new PropertyValueChangedEventArgs(grid.SelectedGridItem, old) });
+				Console.WriteLine("{0} = {1}", name, value);
+				return;
+			}
+			Console.WriteLine("no property " + name);
+		}
+
+		private static ArrayList AllControls(Control parent)
+		{
+			ArrayList all = new ArrayList();
+			foreach (Control ctrl in parent.Controls)
+			{
+				all.Add(ctrl);
+				all.AddRange(AllControls(ctrl));
+			}
+			return all;
+		}
+	}
+}

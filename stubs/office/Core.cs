@@ -1,0 +1,250 @@
+// Stand-in for Office's office.dll (Microsoft.Office.Core): command bars, buttons and the
+// Assistant, kept in memory. Balloons print "heading: text" to the console.
+using System;
+using System.Collections;
+
+namespace Microsoft.Office.Core
+{
+	public enum MsoControlType { msoControlButton = 1, msoControlPopup = 10 }
+	public enum MsoBarPosition { msoBarLeft = 0, msoBarTop = 1, msoBarRight = 2, msoBarBottom = 3, msoBarFloating = 4, msoBarPopup = 5, msoBarMenuBar = 6 }
+	public enum MsoButtonStyle { msoButtonAutomatic = 0, msoButtonIcon = 1, msoButtonCaption = 2, msoButtonIconAndCaption = 3 }
+	public enum MsoBalloonButtonType { msoBalloonButtonYesToAll = -15, msoBalloonButtonOptions = -14, msoBalloonButtonTips = -13, msoBalloonButtonClose = -12, msoBalloonButtonSnooze = -11, msoBalloonButtonSearch = -10, msoBalloonButtonIgnore = -9, msoBalloonButtonAbort = -8, msoBalloonButtonRetry = -7, msoBalloonButtonNext = -6, msoBalloonButtonBack = -5, msoBalloonButtonNo = -4, msoBalloonButtonYes = -3, msoBalloonButtonCancel = -2, msoBalloonButtonOK = -1, msoBalloonButtonNull = 0 }
+	public enum MsoButtonSetType { msoButtonSetNone = 0, msoButtonSetOK = 1, msoButtonSetCancel = 2, msoButtonSetOkCancel = 3, msoButtonSetYesNo = 4, msoButtonSetYesNoCancel = 5, msoButtonSetBackClose = 6, msoButtonSetNextClose = 7, msoButtonSetBackNextClose = 8, msoButtonSetRetryCancel = 9, msoButtonSetAbortRetryIgnore = 10, msoButtonSetSearchClose = 11, msoButtonSetBackNextSnooze = 12, msoButtonSetTipsOptionsClose = 13, msoButtonSetYesAllNoCancel = 14 }
+	public enum MsoIconType { msoIconNone = 0, msoIconAlert = 2, msoIconTip = 3, msoIconAlertInfo = 4, msoIconAlertWarning = 5, msoIconAlertQuery = 6, msoIconAlertCritical = 7 }
+	public enum MsoModeType { msoModeModal = 0, msoModeAutoDown = 1, msoModeModeless = 2 }
+
+	public delegate void _CommandBarButtonEvents_ClickEventHandler(CommandBarButton Ctrl, ref bool CancelDefault);
+
+	public class CommandBars : MarshalByRefObject, IEnumerable
+	{
+		private ArrayList bars = new ArrayList();
+
+		public CommandBar this[object Index]
+		{
+			get
+			{
+				if (Index is int)
+					return (CommandBar)bars[(int)Index - 1];
+				foreach (CommandBar bar in bars)
+					if (bar.Name == (string)Index)
+						return bar;
+				throw new ArgumentException("No command bar named " + Index);
+			}
+		}
+
+		public int Count { get { return bars.Count; } }
+
+		public CommandBar ActiveMenuBar
+		{
+			get
+			{
+				foreach (CommandBar bar in bars)
+					if (bar.Position == MsoBarPosition.msoBarMenuBar)
+						return bar;
+				return null;
+			}
+		}
+
+		public CommandBar Add(object Name, object Position, object MenuBar, object Temporary)
+		{
+			CommandBar bar = new CommandBar(this, Name as string);
+			if (Position is MsoBarPosition)
+				bar.Position = (MsoBarPosition)Position;
+			if (MenuBar is bool && (bool)MenuBar)
+				bar.Position = MsoBarPosition.msoBarMenuBar;
+			bars.Add(bar);
+			return bar;
+		}
+
+		internal void Remove(CommandBar bar)
+		{
+			bars.Remove(bar);
+		}
+
+		public IEnumerator GetEnumerator()
+		{
+			return new ArrayList(bars).GetEnumerator();
+		}
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class CommandBar : MarshalByRefObject
+	{
+		private CommandBars owner;
+		private CommandBarControls controls;
+		public string Name;
+		public bool Visible;
+		public MsoBarPosition Position = MsoBarPosition.msoBarTop;
+
+		internal CommandBar(CommandBars owner, string name)
+		{
+			this.owner = owner;
+			Name = name;
+			controls = new CommandBarControls(this);
+		}
+
+		public CommandBarControls Controls { get { return controls; } }
+
+		public void Delete()
+		{
+			if (owner != null)
+				owner.Remove(this);
+		}
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class CommandBarControls : MarshalByRefObject, IEnumerable
+	{
+		private CommandBar parent;
+		private ArrayList items = new ArrayList();
+
+		internal CommandBarControls(CommandBar parent)
+		{
+			this.parent = parent;
+		}
+
+		public CommandBarControl Add(object Type, object Id, object Parameter, object Before, object Temporary)
+		{
+			CommandBarControl ctrl;
+			if (Type is MsoControlType && (MsoControlType)Type == MsoControlType.msoControlPopup)
+				ctrl = new CommandBarPopup();
+			else
+				ctrl = new CommandBarButton();
+			ctrl.parent = parent;
+			if (Parameter is string)
+				ctrl.Parameter = (string)Parameter;
+			if (Before is int)
+				items.Insert((int)Before - 1, ctrl);
+			else
+				items.Add(ctrl);
+			return ctrl;
+		}
+
+		public int Count { get { return items.Count; } }
+
+		public CommandBarControl this[object Index]
+		{
+			get
+			{
+				if (Index is int)
+					return (CommandBarControl)items[(int)Index - 1];
+				foreach (CommandBarControl ctrl in items)
+					if (ctrl.Caption == (string)Index)
+						return ctrl;
+				throw new ArgumentException("No control " + Index);
+			}
+		}
+
+		internal void Remove(CommandBarControl ctrl)
+		{
+			items.Remove(ctrl);
+		}
+
+		public IEnumerator GetEnumerator()
+		{
+			return new ArrayList(items).GetEnumerator();
+		}
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class CommandBarControl : MarshalByRefObject
+	{
+		internal CommandBar parent;
+		public string Caption = "";
+		public string Tag = "";
+		public string TooltipText = "";
+		public string Parameter = "";
+		public string OnAction = "";
+		public bool Visible = true;
+		public bool Enabled = true;
+		public bool BeginGroup;
+
+		public CommandBar Parent { get { return parent; } }
+
+		public void Delete(object Temporary)
+		{
+			if (parent != null)
+				parent.Controls.Remove(this);
+			parent = null;
+		}
+
+		public virtual void Execute()
+		{
+		}
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class CommandBarButton : CommandBarControl
+	{
+		public MsoButtonStyle Style;
+		public int FaceId;
+		public event _CommandBarButtonEvents_ClickEventHandler Click;
+
+		public override void Execute()
+		{
+			bool cancel = false;
+			if (Click != null)
+				Click(this, ref cancel);
+		}
+	}
+
+	public class CommandBarPopup : CommandBarControl
+	{
+		private CommandBar bar;
+
+		public CommandBarPopup()
+		{
+			bar = new CommandBar(null, "");
+		}
+
+		public CommandBar CommandBar { get { return bar; } }
+		public CommandBarControls Controls { get { return bar.Controls; } }
+	}
+
+	public class Assistant : MarshalByRefObject
+	{
+		public bool Visible;
+
+		public Balloon NewBalloon { get { return new Balloon(); } }
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class Balloon : MarshalByRefObject
+	{
+		public string Heading = "";
+		public string Text = "";
+		public MsoButtonSetType Button;
+		public MsoIconType Icon;
+		public MsoModeType Mode;
+
+		public MsoBalloonButtonType Show()
+		{
+			Console.WriteLine("{0}: {1}", Heading, Text);
+			return MsoBalloonButtonType.msoBalloonButtonOK;
+		}
+
+		public void Close()
+		{
+		}
+	}
+}
