@@ -120,9 +120,10 @@ namespace GalsaVio.Office2003
 			Microsoft.Office.Core.CommandBarControls ctrls = ((Microsoft.Office.Core.CommandBarPopup)Menu).Controls;
 			Menu_Item = (Microsoft.Office.Core.CommandBarButton)GetControlByTag(ctrls,aTag);
 			if (Menu_Item == null)
+				// null, not Missing.Value, for what is left out: Missing does not cross into the
+				// host's domain under Mono.
 				Menu_Item = (Microsoft.Office.Core.CommandBarButton)ctrls.Add(
-					Microsoft.Office.Core.MsoControlType.msoControlButton,System.Reflection.Missing.Value,
-					System.Reflection.Missing.Value,System.Reflection.Missing.Value,true);
+					Microsoft.Office.Core.MsoControlType.msoControlButton,null,null,null,true);
 			Menu_Item.Caption = Name;
 			Menu_Item.Tag = aTag;
 			Menu_Item.TooltipText = Description;

@@ -104,9 +104,17 @@ namespace OfficeStandIn
 		private void Quit()
 		{
 			Array custom = new object[0];
-			addIn.OnBeginShutdown(ref custom);
-			addIn.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, ref custom);
-			Console.WriteLine("quit");
+			try
+			{
+				addIn.OnBeginShutdown(ref custom);
+				addIn.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, ref custom);
+			}
+			catch (Exception e)
+			{
+				Console.WriteLine(e);
+			}
+			Console.WriteLine("quit; bars left:");
+			PrintBars();
 			Console.Out.Flush();
 			Environment.Exit(0);
 		}
@@ -221,9 +229,21 @@ namespace OfficeStandIn
 				else if (ctrl is PropertyGrid && ((PropertyGrid)ctrl).SelectedObject != null)
 					foreach (PropertyDescriptor p in TypeDescriptor.GetProperties(((PropertyGrid)ctrl).SelectedObject))
 						if (p.IsBrowsable)
-							Console.WriteLine("{0}{1} = {2}", indent, p.DisplayName, p.Converter.ConvertToString(p.GetValue(((PropertyGrid)ctrl).SelectedObject)));
-				PrintChildren(ctrl, ctrl is TabPage ? indent + "  " : indent);
+							Console.WriteLine("{0}{1} = {2}", indent, p.DisplayName, Show(p.GetValue(((PropertyGrid)ctrl).SelectedObject)));
+				if (!(ctrl is PropertyGrid))
+					PrintChildren(ctrl, ctrl is TabPage ? indent + "  " : indent);
 			}
+		}
+
+		private static string Show(object value)
+		{
+			if (!(value is Array))
+				return Convert.ToString(value);
+			Array array = (Array)value;
+			string[] items = new string[array.Length];
+			for (int i = 0; i < array.Length; i++)
+				items[i] = Convert.ToString(array.GetValue(i));
+			return "{" + string.Join(", ", items) + "}";
 		}
 
 		private void Press(string text)

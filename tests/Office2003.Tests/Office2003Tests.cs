@@ -1,0 +1,139 @@
+using System.IO;
+using Xunit;
+
+namespace OfficePlugins.Tests
+{
+	/// <summary>The Office 2003 add-in with HelloWrd, started in the stand-in host.</summary>
+	public class Office2003Tests
+	{
+		private const string Vb = "Imports GalsaVio.Office2003\n<PlugName(\"VB Hello\")> Public Class VbHello\n  Inherits OfficePlugin\n  Public Overrides Sub DoAction()\n    ShowMsg(\"Hello from VB in \" & appName, Name)\n  End Sub\nEnd Class\n";
+
+		private static HostRun AddIn()
+		{
+			return new HostRun("Office2003", "Office2003.Plugins.dll");
+		}
+
+		/// <summary>A dispatcher config with base types that the dispatcher finds beside it.</summary>
+		private static void WriteConfig(HostRun run, bool local, bool deep, string place)
+		{
+			run.Write("Office2003.Plugins.config", string.Format(
+				"<cfg LoadLocally=\"{0}\" LoadDeep=\"{1}\" DeployPluginsIn=\"{2}\"><path>Plugins</path>" +
+				"<type>OfficePlugin</type><type>CommandBarControl</type><srcmask>*.vb</srcmask><GenericDllPrefix>x</GenericDllPrefix></cfg>",
+				local ? "true" : "false", deep ? "true" : "false", place));
+		}
+
+		[Fact]
+		public void StartWithoutConfigWritesDefaultsAndPutsHelloOnTheStandardBar()
+		{
+			HostRun run = AddIn();
+			string output = run.Run("Word", "11.0", "press OK", "bars");
+
+			Assert.Contains("[window] Restoring configuration failed", output);
+			Assert.Contains("DeployPluginsIn=\"Button\"", run.ReadUnicode("Office2003.Plugins.config"));
+			Assert.Contains("Standard\n  Plugin&s [!Place for plugins buttons!]\n    &Configure [!Configure plugins button!]\n    Hello, Any Programs [", output);
+		}
+
+		[Theory]
+		[InlineData("Excel", "Bar", "GalsaVio_Plugins\n  Plugin&s")]
+		[InlineData("Outlook", "Menu", "Menu Bar\n  .Net Plugin(s)")]
+		public void ConfigReadAtStartPlacesTheControl(string app, string place, string expected)
+		{
+			HostRun run = AddIn();
+			WriteConfig(run, true, true, place);
+			string output = run.Run(app, "11.0", "bars");
+
+			Assert.DoesNotContain("[window]", output);
+			Assert.Contains(expected, output);
+			Assert.Contains("Hello, Any Programs [!Button for Hello, Any Programs!]", output);
+		}
+
+		[Fact]
+		public void ClickHelloShowsTheBalloonWithTheHostName()
+		{
+			HostRun run = AddIn();
+			WriteConfig(run, true, true, "Button");
+			Assert.Contains("Sample Hello plugin: We are in Microsoft Excel", run.Run("Excel", "11.0", "click Hello, Any Programs"));
+		}
+
+		[Fact]
+		public void VbSourcesCompileAndLoadFromDeepFolders()
+		{
+			HostRun run = AddIn();
+			WriteConfig(run, true, true, "Button");
+			run.Write("Plugins/deep/er/VbHello.vb", Vb);
+			Assert.Contains("VB Hello: Hello from VB in Microsoft Word", run.Run("Word", "11.0", "click VB Hello"));
+
+			WriteConfig(run, true, false, "Button");
+			Assert.Contains("no control VB Hello", run.Run("Word", "11.0", "click VB Hello"));
+		}
+
+		[Fact]
+		public void BrokenSourcesLeaveALogAndAMessage()
+		{
+			HostRun run = AddIn();
+			WriteConfig(run, true, false, "Button");
+			run.Write("Plugins/Bad.vb", "Public Class Bad\n  Inherits Nope\nEnd Class\n");
+			run.Write("Plugins/Script.js", "var x = 1;\n");
+			string output = run.Run("Word", "11.0", "press OK", "press OK", "press OK", "bars");
+
+			Assert.Contains("Compilation error(s) in file\n" + Path.Combine(run.Plugins, "Bad.vb"), output);
+			Assert.Contains("'Nope' is not defined", run.ReadUnicode("Plugins/Bad.vb.log"));
+			Assert.Contains("JScript .NET is not available here", run.ReadUnicode("Plugins/Script.js.log"));
+			Assert.Contains("Hello, Any Programs [", output);
+		}
+
+		[Fact]
+		public void PluginsInASeparateDomainAnswerTheirButtons()
+		{
+			HostRun run = AddIn();
+			WriteConfig(run, false, true, "Button");
+			run.Write("Plugins/VbHello.vb", Vb);
+			string output = run.Run("Outlook", "11.0", "click Hello, Any Programs", "click VB Hello");
+
+			Assert.Contains("Sample Hello plugin: We are in Outlook", output);
+			Assert.Contains("VB Hello: Hello from VB in Outlook", output);
+			Assert.DoesNotContain("[window]", output);
+		}
+
+		[Fact]
+		public void ConfigureOkRenamesAndSavesTheCaptionForTheNextStart()
+		{
+			HostRun run = AddIn();
+			WriteConfig(run, true, true, "Button");
+			string output = run.Run("Word", "11.0", "click Configure", "select Hello, Any Programs", "set Caption Hi there", "press OK", "bars");
+
+			Assert.Contains("  PathWithPlugins = {Plugins}", output);
+			Assert.Contains("    Hi there [!Button for Hello, Any Programs!]", output);
+			Assert.Contains("caption=\"Hi there\"", run.ReadUnicode("Plugins/Hello, Any Programs.config"));
+			Assert.Contains("    Hi there [!Button", run.Run("Word", "11.0", "bars"));
+		}
+
+		[Fact]
+		public void ConfigureReloadFindsNewPluginsAndCancelChangesNothing()
+		{
+			HostRun run = AddIn();
+			WriteConfig(run, true, true, "Button");
+			string before = run.ReadUnicode("Office2003.Plugins.config");
+			string output = run.Run("Word", "11.0", "click Configure", "set LoadDeep false", "press Cancel", "bars",
+				"click Configure", "press Reload", "bars");
+			Assert.Equal(before, run.ReadUnicode("Office2003.Plugins.config"));
+			Assert.DoesNotContain("VB Hello [", output);
+
+			File.WriteAllText(Path.Combine(run.Plugins, "VbHello.vb"), Vb);
+			output = run.Run("Word", "11.0", "bars", "click Configure", "press Reload", "click VB Hello");
+			Assert.Contains("VB Hello: Hello from VB in Microsoft Word", output);
+		}
+
+		[Fact]
+		public void QuitSavesSettingsAndRemovesTheControl()
+		{
+			HostRun run = AddIn();
+			WriteConfig(run, true, true, "Bar");
+			string output = run.Run("Word", "11.0", "click Configure", "set DeployPluginsIn Menu", "press OK");
+
+			Assert.EndsWith("quit; bars left:\nMenu Bar\nStandard\n", output);
+			Assert.Contains("DeployPluginsIn=\"Menu\"", run.ReadUnicode("Office2003.Plugins.config"));
+			Assert.True(File.Exists(Path.Combine(run.Plugins, "Hello, Any Programs.config")));
+		}
+	}
+}
