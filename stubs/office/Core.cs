@@ -7,7 +7,6 @@ namespace Microsoft.Office.Core
 {
 	public enum MsoControlType { msoControlButton = 1, msoControlPopup = 10 }
 	public enum MsoBarPosition { msoBarLeft = 0, msoBarTop = 1, msoBarRight = 2, msoBarBottom = 3, msoBarFloating = 4, msoBarPopup = 5, msoBarMenuBar = 6 }
-	public enum MsoButtonStyle { msoButtonAutomatic = 0, msoButtonIcon = 1, msoButtonCaption = 2, msoButtonIconAndCaption = 3 }
 	public enum MsoBalloonButtonType { msoBalloonButtonYesToAll = -15, msoBalloonButtonOptions = -14, msoBalloonButtonTips = -13, msoBalloonButtonClose = -12, msoBalloonButtonSnooze = -11, msoBalloonButtonSearch = -10, msoBalloonButtonIgnore = -9, msoBalloonButtonAbort = -8, msoBalloonButtonRetry = -7, msoBalloonButtonNext = -6, msoBalloonButtonBack = -5, msoBalloonButtonNo = -4, msoBalloonButtonYes = -3, msoBalloonButtonCancel = -2, msoBalloonButtonOK = -1, msoBalloonButtonNull = 0 }
 	public enum MsoButtonSetType { msoButtonSetNone = 0, msoButtonSetOK = 1, msoButtonSetCancel = 2, msoButtonSetOkCancel = 3, msoButtonSetYesNo = 4, msoButtonSetYesNoCancel = 5, msoButtonSetBackClose = 6, msoButtonSetNextClose = 7, msoButtonSetBackNextClose = 8, msoButtonSetRetryCancel = 9, msoButtonSetAbortRetryIgnore = 10, msoButtonSetSearchClose = 11, msoButtonSetBackNextSnooze = 12, msoButtonSetTipsOptionsClose = 13, msoButtonSetYesAllNoCancel = 14 }
 	public enum MsoIconType { msoIconNone = 0, msoIconAlert = 2, msoIconTip = 3, msoIconAlertInfo = 4, msoIconAlertWarning = 5, msoIconAlertQuery = 6, msoIconAlertCritical = 7 }
@@ -162,14 +161,16 @@ namespace Microsoft.Office.Core
 	public class CommandBarControl : MarshalByRefObject
 	{
 		internal CommandBar parent;
-		public string Caption = "";
-		public string Tag = "";
-		public string TooltipText = "";
-		public string Parameter = "";
-		public string OnAction = "";
-		public bool Visible = true;
-		public bool Enabled = true;
-		public bool BeginGroup;
+		private string caption = "";
+		public string Tag { get; set; } = "";
+		public string TooltipText { get; set; } = "";
+		public string Parameter { get; set; } = "";
+		public string OnAction { get; set; } = "";
+		public bool Visible { get; set; } = true;
+		public bool Enabled { get; set; } = true;
+		public bool BeginGroup { get; set; }
+
+		public string Caption { get { return caption; } set { caption = value; } }
 
 		public CommandBar Parent { get { return parent; } }
 
@@ -190,10 +191,15 @@ namespace Microsoft.Office.Core
 		}
 	}
 
-	public class CommandBarButton : CommandBarControl
+	public interface _CommandBarButton
 	{
-		public MsoButtonStyle Style;
-		public int FaceId;
+		string Caption { get; set; }
+	}
+
+	public class CommandBarButton : CommandBarControl, _CommandBarButton
+	{
+		public stdole.IPictureDisp Picture { get; set; }
+		public stdole.IPictureDisp Mask { get; set; }
 		public event _CommandBarButtonEvents_ClickEventHandler Click;
 
 		public override void Execute()
