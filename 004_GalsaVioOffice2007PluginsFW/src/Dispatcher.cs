@@ -149,6 +149,90 @@ namespace GalsaVio.Office2007.PluginsFW
 			}
 		}
 
+		/// <summary>
+		/// Builds the plugins control where deployPluginsIn says: a popup on the standard bar
+		/// (Button), on a bar of its own (Bar) or on the menu bar (Menu), with the Configure button
+		/// in it. Returns whether the control stands.
+		/// </summary>
+		private bool CreatePluginsMenuControl()
+		{
+			CommandBar place = stdBar;
+			string caption = Local("pluginsButtonName", pluginsButtonName);
+			try
+			{
+				switch (deployPluginsIn)
+				{
+					case PlugsPlace.Bar:
+						try
+						{
+							pluginsBar = appCommandBars[pluginsBarName];
+						}
+						catch
+						{
+							pluginsBar = appCommandBars.Add(pluginsBarName, MsoBarPosition.msoBarTop, omissing, true);
+						}
+						pluginsBar.Visible = true;
+						place = pluginsBar;
+						break;
+					case PlugsPlace.Menu:
+						place = appCommandBars.ActiveMenuBar;
+						caption = Local("pluginsMenuCaption", pluginsMenuCaption);
+						break;
+				}
+				pluginsMenu = GetControlByTag(place, pluginsMenuTag);
+				if (pluginsMenu == null)
+					pluginsMenu = place.Controls.Add(MsoControlType.msoControlPopup, omissing, omissing, omissing, true);
+				pluginsMenu.Caption = caption;
+				pluginsMenu.Tag = pluginsMenuTag;
+				pluginsMenu.Visible = true;
+
+				configureButton = (CommandBarButton)GetControlByTag(((CommandBarPopup)pluginsMenu).Controls, configureButtonTag);
+				if (configureButton == null)
+				{
+					configureButton = (CommandBarButton)((CommandBarPopup)pluginsMenu).Controls.Add(MsoControlType.msoControlButton, omissing, omissing, omissing, true);
+					configureButton.Click += new _CommandBarButtonEvents_ClickEventHandler(ConfigureButton_Click);
+				}
+				configureButton.Caption = Local("configureButton", "&Configure");
+				configureButton.Tag = configureButtonTag;
+			}
+			catch (Exception ex)
+			{
+				MessageBox.Show(ex.Message, "Plugins control");
+				pluginsMenu = null;
+			}
+			return pluginsMenu != null;
+		}
+
+		/// <summary>
+		/// The text of key in the dispatcher's .mui file, or the given text when the file has none.
+		/// </summary>
+		private string Local(string key, string text)
+		{
+			return localStrings[key] == key ? text : localStrings[key];
+		}
+
+		/// <summary>
+		/// Plugins are released and their domain unloaded, settings reread, plugins loaded again,
+		/// and only then is the old control replaced and the new plugins initialised with it.
+		/// </summary>
+		public void ReloadAssemblies()
+		{
+			InitAllPlugins(null, null);
+			availablePlugins = null;
+			GC.Collect();
+
+			RestoreSetupOfficePlugs();
+			LoadPlugins();
+			try
+			{
+				pluginsMenu.Delete(omissing);
+			}
+			catch
+			{
+			}
+			if (CreatePluginsMenuControl()) InitAllPlugins(appObject, pluginsMenu);
+		}
+
 		public void InitAllPlugins(Object applcation, CommandBarControl menu)
 		{
 			AvailablePlugins.Sort(delegate(IOfficePlugin x, IOfficePlugin y)

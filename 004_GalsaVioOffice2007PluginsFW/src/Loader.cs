@@ -14,6 +14,27 @@ using Microsoft.VisualBasic;
 namespace GalsaVio.Office2007.PluginsFW
 {
 	/// <summary>
+	/// What PlugsLoader gives back: the plugins, the loader and the domain they live in.
+	/// </summary>
+	[Serializable]
+	public struct DL
+	{
+		private List<IOfficePlugin> availablePlugins;
+		private Loader loader;
+		private AppDomain domain;
+
+		public DL(List<IOfficePlugin> AvailablePlugins, Loader Loader, AppDomain Domain)
+		{
+			availablePlugins = AvailablePlugins;
+			loader = Loader;
+			domain = Domain;
+		}
+
+		public List<IOfficePlugin> AvailablePlugins { get { return availablePlugins; } }
+		public AppDomain Domain { get { return domain; } }
+	}
+
+	/// <summary>
 	///   Этот класс НЕ ДОЛЖЕН иметь ссылок на другие модули. Иначе нельзя будет собрать относительно
 	///   чистую (без ссылок на прочий функционал) сборку, и будет невозможно заюзать её из удалённого домена.
 	/// </summary>
@@ -113,10 +134,10 @@ namespace GalsaVio.Office2007.PluginsFW
 		}
 
 		/// <summary>
-		/// Same as LoadUserAssemblies; it is used on the path where a remote Loader exists, but it
-		/// still runs in the calling domain as a static call.
+		/// Same as LoadUserAssemblies; an instance method, so calling it through the remote
+		/// Loader's proxy runs the scan inside the loader's domain.
 		/// </summary>
-		private static List<IOfficePlugin> LoadUserAssembliesRemotely(string[] pluginAssemblyDirectory,
+		private List<IOfficePlugin> LoadUserAssembliesRemotely(string[] pluginAssemblyDirectory,
 																	  string[] BaseModules,
 																	  AppDomain ToDomain,
 																	  bool DeepLoad,
@@ -656,7 +677,7 @@ namespace GalsaVio.Office2007.PluginsFW
 
 				try
 				{
-					return new DL(LoadUserAssembliesRemotely( pluginPathCombined,
+					return new DL(loader.LoadUserAssembliesRemotely( pluginPathCombined,
 															  BaseModules, appDomain,
 															  DeepLoad, PluginClassName,
 															  AppName,

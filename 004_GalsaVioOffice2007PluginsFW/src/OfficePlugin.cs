@@ -1,5 +1,8 @@
 using System;
+using System.Collections.Generic;
+using System.Drawing;
 using System.IO;
+using System.Threading;
 using System.Windows.Forms;
 using System.Reflection;
 using Microsoft.Office.Core;
@@ -84,6 +87,45 @@ namespace GalsaVio.Office2007.PluginsFW
             return null;
         }
         #endregion
+
+        /// <summary>
+        /// Takes the host, the plugins control and the dispatcher's strings: the plugin's button is
+        /// put into the control (one that carries its tag is reused), with its pictures when they
+        /// lie beside the plugin. Null for both lets go of the host and the button.
+        /// </summary>
+        public virtual void InitializePlugin(object App, Office.CommandBarControl Menu, Intl intl)
+        {
+            oApp = App;
+            oMenu = Menu;
+            CommonLocalStrings = intl;
+            LocalDataStoreSlot notes = Thread.GetNamedDataSlot(PluginsNotesName);
+            if (Thread.GetData(notes) == null)
+                Thread.SetData(notes, new List<string>());
+            if (App == null || Menu == null)
+            {
+                Menu_Item = null;
+                return;
+            }
+            appName = App.GetType().InvokeMember("Name", BindingFlags.GetProperty, null, App, null).ToString();
+            Office.CommandBarControls ctrls = ((Office.CommandBarPopup)Menu).Controls;
+            Menu_Item = (Office.CommandBarButton)GetControlByTag(ctrls, aTag);
+            if (Menu_Item == null)
+                Menu_Item = (Office.CommandBarButton)ctrls.Add(Office.MsoControlType.msoControlButton, null, null, null, true);
+            Menu_Item.Caption = Name;
+            Menu_Item.Tag = aTag;
+            Menu_Item.TooltipText = Description;
+            Menu_Item.Click += new Office._CommandBarButtonEvents_ClickEventHandler(OnOpenItem);
+            try
+            {
+                string picture = Path.Combine(LoadedFromDirectory, PictureBmpName);
+                string mask = Path.Combine(LoadedFromDirectory, MaskBmpName);
+                if (File.Exists(picture)) Menu_Item.Picture = MyAxHost.IPictureDisp(Image.FromFile(picture));
+                if (File.Exists(mask)) Menu_Item.Mask = MyAxHost.IPictureDisp(Image.FromFile(mask));
+            }
+            catch
+            {
+            }
+        }
 
         /// <summary>
         /// Signature matches the CommandBarButton Click handler; cancel is left untouched.

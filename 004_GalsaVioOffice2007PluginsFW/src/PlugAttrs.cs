@@ -47,6 +47,28 @@ namespace GalsaVio.Office2007.PluginsFW
 		}
 	}
 
+	/// <summary>
+	/// An Outlook plugin with this set to true gets its button in every opened item's inspector.
+	/// </summary>
+	[AttributeUsage(AttributeTargets.Class, Inherited = true, AllowMultiple = false)]
+	public class ShowInInspectorAttribute : Attribute
+	{
+		private bool value;
+
+		public ShowInInspectorAttribute(bool Value)
+		{
+			value = Value;
+		}
+
+		public bool Value
+		{
+			get
+			{
+				return value;
+			}
+		}
+	}
+
 	[AttributeUsage(AttributeTargets.Class, Inherited = true, AllowMultiple = false)]
 	public class PlugDescrAttribute : Attribute
 	{

@@ -38,6 +38,101 @@ namespace GalsaVio.Office2007.PluginsFW
         //Конструктор
         protected OutlookPlugin() : base()
         {
+            ShowInInspectorAttribute attr = (ShowInInspectorAttribute)Attribute.GetCustomAttribute(GetType(), typeof(ShowInInspectorAttribute));
+            if (attr != null) ShowInInspector = attr.Value;
+            // The notes are shared by all plugins on the thread, so each plugin's names carry its tag.
+            Handler_explorers_NewExplorer += Tag;
+            Handler_inspectors_NewInspector += Tag;
+        }
+
+        /// <summary>
+        /// With Outlook, hooks new explorers and, with ShowInInspector, new inspectors (once each);
+        /// with null, unhooks everything and lets it go.
+        /// </summary>
+        public override void InitializePlugin(object App, Office.CommandBarControl Menu, Intl intl)
+        {
+            base.InitializePlugin(App, Menu, intl);
+            if (oApp != null)
+            {
+                outlook = (Outlook.Application)oApp;
+                explorers = outlook.Explorers;
+                inspectors = outlook.Inspectors;
+                if (!IsInNotes(Handler_explorers_NewExplorer))
+                {
+                    explorers.NewExplorer += new Outlook.ExplorersEvents_NewExplorerEventHandler(explorers_NewExplorer);
+                    AddToNotes(Handler_explorers_NewExplorer);
+                }
+                if (ShowInInspector && !IsInNotes(Handler_inspectors_NewInspector))
+                {
+                    inspectors.NewInspector += new Outlook.InspectorsEvents_NewInspectorEventHandler(inspectors_NewInspector);
+                    AddToNotes(Handler_inspectors_NewInspector);
+                }
+            }
+            else
+            {
+                if (explorers != null && IsInNotes(Handler_explorers_NewExplorer))
+                {
+                    explorers.NewExplorer -= new Outlook.ExplorersEvents_NewExplorerEventHandler(explorers_NewExplorer);
+                    RemoveFromNotes(Handler_explorers_NewExplorer);
+                }
+                if (inspectors != null && IsInNotes(Handler_inspectors_NewInspector))
+                {
+                    inspectors.NewInspector -= new Outlook.InspectorsEvents_NewInspectorEventHandler(inspectors_NewInspector);
+                    RemoveFromNotes(Handler_inspectors_NewInspector);
+                }
+                if (outlook != null && myItemsTypes != null)
+                    outlook.ItemContextMenuDisplay -= new Outlook.ApplicationEvents_11_ItemContextMenuDisplayEventHandler(outlook_ItemContextMenuDisplay);
+                myItemsTypes = null;
+                Menu_Item_I = null;
+                _inspector = null;
+                explorers = null;
+                inspectors = null;
+                outlook = null;
+            }
+        }
+
+        /// <summary>
+        /// Puts the plugin's button on the inspector's plugins bar.
+        /// </summary>
+        private void inspectors_NewInspector(Outlook.Inspector Inspector)
+        {
+            _inspector = Inspector as Outlook.InspectorClass;
+            Office.CommandBar bar;
+            try
+            {
+                bar = Inspector.CommandBars[PluginsBarName];
+            }
+            catch
+            {
+                bar = Inspector.CommandBars.Add(PluginsBarName, Office.MsoBarPosition.msoBarTop, false, true);
+            }
+            bar.Visible = true;
+            Menu_Item_I = (Office.CommandBarButton)bar.Controls.Add(Office.MsoControlType.msoControlButton, null, null, null, true);
+            Menu_Item_I.Caption = Name;
+            Menu_Item_I.Tag = Tag;
+            Menu_Item_I.TooltipText = Description;
+            Menu_Item_I.Click += new Office._CommandBarButtonEvents_ClickEventHandler(Menu_Item_I_Click);
+        }
+
+        /// <summary>
+        /// The plugin's button is offered in the context menu of items of these classes.
+        /// </summary>
+        protected void AddToContextMenu(params Outlook.OlObjectClass[] ItemsTypes)
+        {
+            if (outlook != null && myItemsTypes == null)
+                outlook.ItemContextMenuDisplay += new Outlook.ApplicationEvents_11_ItemContextMenuDisplayEventHandler(outlook_ItemContextMenuDisplay);
+            myItemsTypes = ItemsTypes;
+        }
+
+        private void outlook_ItemContextMenuDisplay(Office.CommandBar CommandBar, Outlook.Selection Selection)
+        {
+            if (Selection.Count == 0) return;
+            for (int i = 1; i <= Selection.Count; i++)
+                if (Array.IndexOf(myItemsTypes, GetItemClass(Selection[i])) == -1) return;
+            Office.CommandBarButton button = (Office.CommandBarButton)CommandBar.Controls.Add(Office.MsoControlType.msoControlButton, null, null, null, true);
+            button.Caption = Name;
+            button.Tag = Tag;
+            button.Click += new Office._CommandBarButtonEvents_ClickEventHandler(OnOpenItem);
         }
 
         /// <summary>

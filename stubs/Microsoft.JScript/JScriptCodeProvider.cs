@@ -13,6 +13,11 @@ namespace Microsoft.JScript
 			return new Compiler();
 		}
 
+		public CompilerResults CompileAssemblyFromFile(CompilerParameters options, params string[] fileNames)
+		{
+			return CreateCompiler().CompileAssemblyFromFileBatch(options, fileNames);
+		}
+
 		private class Compiler : ICodeCompiler
 		{
 			private CompilerResults Fail(CompilerParameters options, string fileName)

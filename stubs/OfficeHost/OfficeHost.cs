@@ -21,6 +21,10 @@ namespace OfficeStandIn
 		private IDTExtensibility2 addIn;
 		private Control invoker = new Control();
 		private ArrayList seen = new ArrayList();
+		/// <summary>Outlook's items, and the bars of opened items and of the last context menu.</summary>
+		private ArrayList items = new ArrayList();
+		private CommandBars inspectorBars;
+		private CommandBar contextMenu;
 		/// <summary>Set when the host waits for the next command: the last one is done, or it opened a window.</summary>
 		private AutoResetEvent ready = new AutoResetEvent(false);
 
@@ -87,10 +91,15 @@ namespace OfficeStandIn
 					case "click": Click(rest); break;
 					case "press": Press(rest); break;
 					case "select": Select(rest); break;
+					case "add": Add(rest); break;
+					case "open": Open(int.Parse(rest)); break;
+					case "rightclick": RightClick(); break;
+					case "close": inspectorBars = null; break;
 					case "set": Set(rest); break;
 					case "show": PrintWindow(TopWindow()); break;
 					case "quit": Quit(); break;
-					default: Console.WriteLine("commands: bars, click CAPTION, press BUTTON, select NODE, set PROPERTY VALUE, show, quit"); break;
+					default: Console.WriteLine("commands: bars, click CAPTION, press BUTTON, select NODE, set PROPERTY VALUE, show, quit;" +
+						" Outlook: add mail|note|task SUBJECT, select N..., open N, close, rightclick"); break;
 				}
 			}
 			catch (Exception e)
@@ -149,7 +158,17 @@ namespace OfficeStandIn
 
 		private void Click(string caption)
 		{
+			// The front window first: the context menu (closed by the click), the opened item, the main window.
+			ArrayList bars = new ArrayList();
+			if (contextMenu != null)
+				bars.Add(contextMenu);
+			contextMenu = null;
+			if (inspectorBars != null)
+				foreach (CommandBar bar in inspectorBars)
+					bars.Add(bar);
 			foreach (CommandBar bar in Bars())
+				bars.Add(bar);
+			foreach (CommandBar bar in bars)
 			{
 				CommandBarControl ctrl = Find(bar.Controls, caption);
 				if (ctrl != null)
@@ -276,9 +295,62 @@ namespace OfficeStandIn
 			ready.Set();
 		}
 
-		/// <summary>Selects a tree node, or a list's entry, and brings its tab to the front.</summary>
+		private Microsoft.Office.Interop.Outlook.Application Outlook
+		{
+			get { return (Microsoft.Office.Interop.Outlook.Application)app; }
+		}
+
+		/// <summary>Adds an item to Outlook's folder.</summary>
+		private void Add(string rest)
+		{
+			string kind = rest.Split(' ')[0];
+			OutlookItem item;
+			switch (kind)
+			{
+				case "mail": item = new Microsoft.Office.Interop.Outlook.MailItem(); break;
+				case "note": item = new Microsoft.Office.Interop.Outlook.NoteItem(); break;
+				case "task": item = new Microsoft.Office.Interop.Outlook.TaskItem(); break;
+				default: throw new ArgumentException("add mail|note|task SUBJECT");
+			}
+			item.Subject = rest.Substring(kind.Length).Trim();
+			items.Add(item);
+			Console.WriteLine("{0}: {1} {2}", items.Count, item.Class, item.Subject);
+		}
+
+		/// <summary>Opens an item in its inspector and prints the inspector's bars.</summary>
+		private void Open(int number)
+		{
+			Microsoft.Office.Interop.Outlook.Inspector inspector = Outlook.Inspectors.Open(items[number - 1]);
+			inspectorBars = inspector.CommandBars;
+			Console.WriteLine("Inspector: {0}", inspector.Caption);
+			foreach (CommandBar bar in inspectorBars)
+			{
+				Console.WriteLine(bar.Name);
+				PrintControls(bar.Controls, "  ");
+			}
+		}
+
+		/// <summary>Right-click on the selection: the context menu the add-ins filled is printed.</summary>
+		private void RightClick()
+		{
+			contextMenu = Outlook.ShowContextMenu();
+			Console.WriteLine(contextMenu.Name);
+			PrintControls(contextMenu.Controls, "  ");
+		}
+
+		/// <summary>
+		/// Selects a tree node, and brings its tab to the front; with no window open, selects
+		/// Outlook's items by number.
+		/// </summary>
 		private void Select(string text)
 		{
+			if (Application.OpenForms.Count == 0 && app is Microsoft.Office.Interop.Outlook.Application)
+			{
+				Outlook.ActiveExplorer.ClearSelection();
+				foreach (string number in text.Split(' '))
+					Outlook.ActiveExplorer.AddToSelection(items[int.Parse(number) - 1]);
+				return;
+			}
 			foreach (Control ctrl in AllControls(TopWindow()))
 			{
 				if (ctrl is TreeView)

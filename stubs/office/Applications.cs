@@ -1,5 +1,5 @@
-// Stand-in for the application objects of Word, Excel and Outlook (their interop assemblies)
-// and of the VBA extensibility library: what the add-ins read at start, kept in memory.
+// Stand-in for the application objects of Word and Excel (their interop assemblies) and for
+// the VBA extensibility library: what the add-ins use of them, kept in memory.
 using System;
 using Microsoft.Office.Core;
 
@@ -59,32 +59,6 @@ namespace Microsoft.Office.Interop.Excel
 		public Application(string version) : base("Microsoft Excel", version) { }
 
 		public CommandBars CommandBars { get { return bars; } }
-	}
-}
-
-namespace Microsoft.Office.Interop.Outlook
-{
-	/// <summary>Outlook keeps its bars on the explorer window, not on the application.</summary>
-	public class Application : OfficeStandIn.HostApplication
-	{
-		private Explorer explorer = new Explorer();
-
-		public Application(string version) : base("Outlook", version) { }
-
-		/// <summary>A method in Outlook; the add-ins read it by late binding, as a property.</summary>
-		public Explorer ActiveExplorer { get { return explorer; } }
-	}
-
-	public class Explorer : MarshalByRefObject
-	{
-		private CommandBars bars = OfficeStandIn.HostApplication.StandardBars();
-
-		public CommandBars CommandBars { get { return bars; } }
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 }
 

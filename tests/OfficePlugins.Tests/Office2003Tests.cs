@@ -109,19 +109,18 @@ namespace OfficePlugins.Tests
 		}
 
 		[Fact]
-		public void ConfigureReloadFindsNewPluginsAndCancelChangesNothing()
+		public void ConfigureCancelChangesNothingAndReloadAppliesChangedSettings()
 		{
 			HostRun run = AddIn();
 			WriteConfig(run, true, true, "Button");
-			string before = run.ReadUnicode("Office2003.Plugins.config");
-			string output = run.Run("Word", "11.0", "click Configure", "set LoadDeep false", "press Cancel", "bars",
-				"click Configure", "press Reload", "bars");
-			Assert.Equal(before, run.ReadUnicode("Office2003.Plugins.config"));
-			Assert.DoesNotContain("VB Hello [", output);
+			run.Write("Plugins/deep/VbHello.vb", Vb);
+			string output = run.Run("Word", "11.0", "click Configure", "set LoadDeep false", "press Cancel",
+				"click Configure", "press Reload", "bars", "click Configure", "set LoadDeep false", "press Reload", "bars");
 
-			File.WriteAllText(Path.Combine(run.Plugins, "VbHello.vb"), Vb);
-			output = run.Run("Word", "11.0", "bars", "click Configure", "press Reload", "click VB Hello");
-			Assert.Contains("VB Hello: Hello from VB in Microsoft Word", output);
+			string[] bars = output.Split(new string[] { "Menu Bar\n" }, System.StringSplitOptions.None);
+			Assert.Contains("VB Hello [", bars[1]);
+			Assert.DoesNotContain("VB Hello [", bars[2]);
+			Assert.Contains("LoadDeep=\"false\"", run.ReadUnicode("Office2003.Plugins.config"));
 		}
 
 		[Fact]
