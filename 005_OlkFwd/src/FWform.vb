@@ -232,9 +232,12 @@ Public Class FWform
         'Dbgrid resize membre non expose
         Dim DgAutoResize As MethodInfo = GetType(DataGrid).GetMethod("ColAutoResize", BindingFlags.NonPublic Or BindingFlags.Instance)
         Dim i As Integer
+        ' Mono's DataGrid has no ColAutoResize: the columns keep their widths there.
+        If DgAutoResize IsNot Nothing Then
         For i = 0 To AddressEntriesTable.Columns.Count - 1
             DgAutoResize.Invoke(AddressEntries, New Object() {i})
         Next
+        End If
 
     End Sub
 
@@ -258,10 +261,12 @@ Public Class FWform
         ' is appended.
         DNspace.Add(AddressEntries.Item(AddressEntries.CurrentRowIndex, 0).ToString())
 
-        ' ReDim with Count gives Count + 1 slots, so the last slot stays Nothing and shows as an
-        ' empty trailing line; two kept lines plus the new one give a four-slot array.
+        ' ReDim with Count gives Count + 1 slots, so the last slot shows as an empty trailing
+        ' line; two kept lines plus the new one give a four-slot array. It is set to an empty
+        ' string, as Mono's TextBox takes no Nothing among its lines.
         ReDim Recips(DNspace.Count)      'redim dynamic array without preserving data
         DNspace.ToArray(Type.GetType("System.String")).CopyTo(Recips, 0)
+        Recips(DNspace.Count) = String.Empty
 
         RecipientsList.Lines = Recips
 

@@ -95,16 +95,20 @@ namespace OfficeStandIn
 					case "open": Open(int.Parse(rest)); break;
 					case "rightclick": RightClick(); break;
 					case "close": inspectorBars = null; break;
+					case "address": Address(rest); break;
+					case "items": PrintItems(); break;
 					case "set": Set(rest); break;
 					case "show": PrintWindow(TopWindow()); break;
 					case "quit": Quit(); break;
 					default: Console.WriteLine("commands: bars, click CAPTION, press BUTTON, select NODE, set PROPERTY VALUE, show, quit;" +
-						" Outlook: add mail|note|task SUBJECT, select N..., open N, close, rightclick"); break;
+						" Outlook: add mail SUBJECT | BODY | FILES, add note|task SUBJECT, address LIST ADDRESS NAME, items," +
+						" select N..., open N, close, rightclick"); break;
 				}
 			}
 			catch (Exception e)
 			{
-				Console.WriteLine("{0}: {1}", line, e.Message);
+				Console.WriteLine("{0}: {1}", line, e);
+				verb = "";
 			}
 			if (verb != "press")
 				ready.Set();
@@ -242,6 +246,14 @@ namespace OfficeStandIn
 					Console.WriteLine("{0}{1}: {2}", indent, ctrl.GetType().Name, ctrl.Text);
 				else if (ctrl is ButtonBase)
 					Console.WriteLine("{0}Button: {1}", indent, ctrl.Text);
+				else if (ctrl is ComboBox)
+					foreach (object entry in ((ComboBox)ctrl).Items)
+						Console.WriteLine("{0}List: {1}{2}", indent, entry, entry == ((ComboBox)ctrl).SelectedItem ? " (selected)" : "");
+				else if (ctrl is DataGrid && ((DataGrid)ctrl).DataSource is System.Data.DataTable)
+					foreach (System.Data.DataRow row in ((System.Data.DataTable)((DataGrid)ctrl).DataSource).Rows)
+						Console.WriteLine("{0}Row: {1}", indent, string.Join(" | ", Array.ConvertAll(row.ItemArray, new Converter<object, string>(Convert.ToString))));
+				else if (ctrl is TextBox)
+					Console.WriteLine("{0}TextBox: {1}", indent, ctrl.Text.Replace(Environment.NewLine, ", "));
 				else if (ctrl is TreeView)
 					foreach (TreeNode node in ((TreeView)ctrl).Nodes)
 						Console.WriteLine("{0}Node: {1}", indent, node.Text);
@@ -249,7 +261,7 @@ namespace OfficeStandIn
 					foreach (PropertyDescriptor p in TypeDescriptor.GetProperties(((PropertyGrid)ctrl).SelectedObject))
 						if (p.IsBrowsable)
 							Console.WriteLine("{0}{1} = {2}", indent, p.DisplayName, Show(p.GetValue(((PropertyGrid)ctrl).SelectedObject)));
-				if (!(ctrl is PropertyGrid))
+				if (!(ctrl is PropertyGrid || ctrl is DataGrid))
 					PrintChildren(ctrl, ctrl is TabPage ? indent + "  " : indent);
 			}
 		}
@@ -300,21 +312,53 @@ namespace OfficeStandIn
 			get { return (Microsoft.Office.Interop.Outlook.Application)app; }
 		}
 
-		/// <summary>Adds an item to Outlook's folder.</summary>
+		/// <summary>Adds an item to Outlook's folder: "add mail SUBJECT | BODY | FILE FILE..." or a note or task with its subject.</summary>
 		private void Add(string rest)
 		{
 			string kind = rest.Split(' ')[0];
+			string[] parts = rest.Substring(kind.Length).Split('|');
 			OutlookItem item;
 			switch (kind)
 			{
-				case "mail": item = new Microsoft.Office.Interop.Outlook.MailItem(); break;
-				case "note": item = new Microsoft.Office.Interop.Outlook.NoteItem(); break;
-				case "task": item = new Microsoft.Office.Interop.Outlook.TaskItem(); break;
+				case "mail": item = (OutlookItem)Outlook.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olMailItem); break;
+				case "note": item = (OutlookItem)Outlook.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olNoteItem); break;
+				case "task": item = (OutlookItem)Outlook.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olTaskItem); break;
 				default: throw new ArgumentException("add mail|note|task SUBJECT");
 			}
-			item.Subject = rest.Substring(kind.Length).Trim();
+			item.Subject = parts[0].Trim();
+			Microsoft.Office.Interop.Outlook.MailItem mail = item as Microsoft.Office.Interop.Outlook.MailItem;
+			if (mail != null && parts.Length > 1)
+				mail.Body = parts[1].Trim();
+			if (mail != null && parts.Length > 2)
+				foreach (string file in parts[2].Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries))
+					mail.Attachments.Add(file);
 			items.Add(item);
 			Console.WriteLine("{0}: {1} {2}", items.Count, item.Class, item.Subject);
+		}
+
+		/// <summary>Adds an entry to an address list: "address LIST ADDRESS NAME".</summary>
+		private void Address(string rest)
+		{
+			string[] parts = rest.Split(new char[] { ' ' }, 3);
+			Outlook.GetNamespace("MAPI").AddressLists.Get(parts[0]).AddressEntries.Add("SMTP", parts[2], parts[1]);
+		}
+
+		/// <summary>Prints the items with their flag and read state, then what was sent.</summary>
+		private void PrintItems()
+		{
+			for (int i = 0; i < items.Count; i++)
+			{
+				Microsoft.Office.Interop.Outlook.MailItem mail = items[i] as Microsoft.Office.Interop.Outlook.MailItem;
+				Console.WriteLine("{0}: {1} {2}{3}", i + 1, ((OutlookItem)items[i]).Class, ((OutlookItem)items[i]).Subject,
+					mail == null ? "" : string.Format(" [{0}, {1}]", mail.FlagIcon, mail.UnRead ? "unread" : "read"));
+			}
+			foreach (Microsoft.Office.Interop.Outlook.MailItem mail in Outlook.Sent)
+			{
+				ArrayList names = new ArrayList();
+				foreach (Microsoft.Office.Interop.Outlook.Attachment attachment in mail.Attachments)
+					names.Add(attachment.FileName);
+				Console.WriteLine("sent to {0}: {1} [{2}]", mail.To, mail.Subject, string.Join(" ", (string[])names.ToArray(typeof(string))));
+			}
 		}
 
 		/// <summary>Opens an item in its inspector and prints the inspector's bars.</summary>
@@ -339,8 +383,8 @@ namespace OfficeStandIn
 		}
 
 		/// <summary>
-		/// Selects a tree node, and brings its tab to the front; with no window open, selects
-		/// Outlook's items by number.
+		/// Selects a tree node (and brings its tab to the front), a list's entry or a grid's row by
+		/// its first column; with no window open, selects Outlook's items by number.
 		/// </summary>
 		private void Select(string text)
 		{
@@ -353,6 +397,21 @@ namespace OfficeStandIn
 			}
 			foreach (Control ctrl in AllControls(TopWindow()))
 			{
+				if (ctrl is ComboBox && ((ComboBox)ctrl).Items.Contains(text))
+				{
+					((ComboBox)ctrl).SelectedItem = text;
+					return;
+				}
+				if (ctrl is DataGrid && ((DataGrid)ctrl).DataSource is System.Data.DataTable)
+				{
+					System.Data.DataTable table = (System.Data.DataTable)((DataGrid)ctrl).DataSource;
+					for (int i = 0; i < table.Rows.Count; i++)
+						if (Convert.ToString(table.Rows[i][0]) == text)
+						{
+							((DataGrid)ctrl).CurrentRowIndex = i;
+							return;
+						}
+				}
 				if (ctrl is TreeView)
 					foreach (TreeNode node in ((TreeView)ctrl).Nodes)
 						if (node.Text == text)

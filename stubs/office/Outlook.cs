@@ -1,6 +1,6 @@
 // Stand-in for Outlook's interop assembly (Microsoft.Office.Interop.Outlook): the application,
-// its explorer with the selected items, inspectors of opened items and the item context menu,
-// kept in memory.
+// its explorer with the selected items, inspectors of opened items, the item context menu, mails
+// that forward and send, and address lists, kept in memory.
 using System;
 using System.Collections;
 using Microsoft.Office.Core;
@@ -8,6 +8,9 @@ using Microsoft.Office.Core;
 namespace Microsoft.Office.Interop.Outlook
 {
 	public enum OlObjectClass { olAppointment = 26, olContact = 40, olMail = 43, olNote = 44, olTask = 48, olSelection = 74 }
+	public enum OlItemType { olMailItem = 0, olTaskItem = 3, olNoteItem = 5 }
+	public enum OlBodyFormat { olFormatUnspecified = 0, olFormatPlain = 1, olFormatHTML = 2, olFormatRichText = 3 }
+	public enum OlFlagIcon { olNoFlagIcon = 0, olPurpleFlagIcon = 1, olOrangeFlagIcon = 2, olGreenFlagIcon = 3, olYellowFlagIcon = 4, olBlueFlagIcon = 5, olRedFlagIcon = 6 }
 
 	public delegate void ExplorersEvents_NewExplorerEventHandler(Explorer Explorer);
 	public delegate void InspectorsEvents_NewInspectorEventHandler(Inspector Inspector);
@@ -20,7 +23,27 @@ namespace Microsoft.Office.Interop.Outlook
 		private Explorers explorers = new Explorers();
 		private Inspectors inspectors = new Inspectors();
 
+		private NameSpace session = new NameSpace();
+
 		public Application(string version) : base("Outlook", version) { }
+
+		/// <summary>What was sent, in order; the stand-in keeps it for the user to read.</summary>
+		public readonly ArrayList Sent = new ArrayList();
+
+		public NameSpace GetNamespace(string Type)
+		{
+			return session;
+		}
+
+		public object CreateItem(OlItemType ItemType)
+		{
+			switch (ItemType)
+			{
+				case OlItemType.olMailItem: return new MailItem(this);
+				case OlItemType.olNoteItem: return new NoteItem();
+				default: return new TaskItem();
+			}
+		}
 
 		public event ApplicationEvents_11_ItemContextMenuDisplayEventHandler ItemContextMenuDisplay;
 
@@ -148,17 +171,221 @@ namespace Microsoft.Office.Interop.Outlook
 
 	public class MailItem : OfficeStandIn.OutlookItem
 	{
-		public MailItem() : base(OlObjectClass.olMail) { }
+		private Application application;
+		private Attachments attachments = new Attachments();
+
+		internal MailItem(Application application) : base(OlObjectClass.olMail)
+		{
+			this.application = application;
+			UnRead = true;
+		}
+
+		public string Body { get; set; } = "";
+		public string HTMLBody { get; set; } = "";
+		public OlBodyFormat BodyFormat { get; set; } = OlBodyFormat.olFormatPlain;
+		public string To { get; set; } = "";
+		public bool DeleteAfterSubmit { get; set; }
+		public OlFlagIcon FlagIcon { get; set; }
+		public bool UnRead { get; set; }
+		public Attachments Attachments { get { return attachments; } }
+
+		/// <summary>A new mail with "FW: " before the subject, the body and the attachments.</summary>
+		public MailItem Forward()
+		{
+			MailItem forward = new MailItem(application);
+			forward.Subject = "FW: " + Subject;
+			forward.Body = Body;
+			forward.HTMLBody = HTMLBody;
+			forward.BodyFormat = BodyFormat;
+			forward.UnRead = false;
+			foreach (Attachment attachment in attachments)
+				forward.Attachments.Add(attachment.FileName);
+			return forward;
+		}
+
+		public void Send()
+		{
+			if (To == null || To.Trim() == "")
+				throw new InvalidOperationException("There must be at least one name or distribution list in the To, Cc, or Bcc box.");
+			application.Sent.Add(this);
+		}
+	}
+
+	public class Attachments : MarshalByRefObject, IEnumerable
+	{
+		internal ArrayList items = new ArrayList();
+
+		public int Count { get { return items.Count; } }
+
+		public Attachment Item(object Index)
+		{
+			return (Attachment)items[Convert.ToInt32(Index) - 1];
+		}
+
+		/// <summary>Attaches a file; the stand-in keeps its name only.</summary>
+		public Attachment Add(object Source)
+		{
+			Attachment attachment = new Attachment(this, System.IO.Path.GetFileName((string)Source));
+			items.Add(attachment);
+			return attachment;
+		}
+
+		public IEnumerator GetEnumerator()
+		{
+			return new ArrayList(items).GetEnumerator();
+		}
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class Attachment : MarshalByRefObject
+	{
+		private Attachments owner;
+		private string fileName;
+
+		internal Attachment(Attachments owner, string fileName)
+		{
+			this.owner = owner;
+			this.fileName = fileName;
+		}
+
+		public string FileName { get { return fileName; } }
+
+		public void Delete()
+		{
+			owner.items.Remove(this);
+		}
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	/// <summary>The MAPI session: its address lists.</summary>
+	public class NameSpace : MarshalByRefObject
+	{
+		private AddressLists addressLists = new AddressLists();
+
+		public AddressLists AddressLists { get { return addressLists; } }
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class AddressLists : MarshalByRefObject, IEnumerable
+	{
+		private ArrayList lists = new ArrayList();
+
+		public AddressList this[object Index]
+		{
+			get
+			{
+				if (Index is int)
+					return (AddressList)lists[(int)Index - 1];
+				foreach (AddressList list in lists)
+					if (list.Name == (string)Index)
+						return list;
+				throw new ArgumentException("No address list " + Index);
+			}
+		}
+
+		/// <summary>The list of that name, made when there is none (the stand-in's own).</summary>
+		public AddressList Get(string name)
+		{
+			foreach (AddressList list in lists)
+				if (list.Name == name)
+					return list;
+			AddressList added = new AddressList(name);
+			lists.Add(added);
+			return added;
+		}
+
+		public IEnumerator GetEnumerator()
+		{
+			return new ArrayList(lists).GetEnumerator();
+		}
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class AddressList : MarshalByRefObject
+	{
+		private string name;
+		private AddressEntries entries = new AddressEntries();
+
+		internal AddressList(string name)
+		{
+			this.name = name;
+		}
+
+		public string Name { get { return name; } }
+		public AddressEntries AddressEntries { get { return entries; } }
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class AddressEntries : MarshalByRefObject, IEnumerable
+	{
+		private ArrayList entries = new ArrayList();
+
+		public AddressEntry Add(string Type, object Name, object Address)
+		{
+			AddressEntry entry = new AddressEntry((string)Name, (string)Address);
+			entries.Add(entry);
+			return entry;
+		}
+
+		public IEnumerator GetEnumerator()
+		{
+			return new ArrayList(entries).GetEnumerator();
+		}
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
+	public class AddressEntry : MarshalByRefObject
+	{
+		private string name;
+		private string address;
+
+		internal AddressEntry(string name, string address)
+		{
+			this.name = name;
+			this.address = address;
+		}
+
+		public string Name { get { return name; } }
+		public string Address { get { return address; } }
+
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
 	}
 
 	public class NoteItem : OfficeStandIn.OutlookItem
 	{
-		public NoteItem() : base(OlObjectClass.olNote) { }
+		internal NoteItem() : base(OlObjectClass.olNote) { }
 	}
 
 	public class TaskItem : OfficeStandIn.OutlookItem
 	{
-		public TaskItem() : base(OlObjectClass.olTask) { }
+		internal TaskItem() : base(OlObjectClass.olTask) { }
 	}
 }
 

@@ -183,7 +183,7 @@ Public Class FwConfig : Inherits Config
 	Private exts As String
 
 	<System.Xml.Serialization.XmlElement("addresses"), _
-	ComponentModel.Description("Semicolon [or comma] separated list of addresses")> _
+	System.ComponentModel.Description("Semicolon [or comma] separated list of addresses")> _
    Property WhereToSend() As String
 		Get
 			Return addresses
@@ -194,7 +194,7 @@ Public Class FwConfig : Inherits Config
 	End Property
 
 	<System.Xml.Serialization.XmlAttribute("markasread"), _
-	ComponentModel.Description("Mark forwarded message as read")> _
+	System.ComponentModel.Description("Mark forwarded message as read")> _
 	 Property MarkRead() As Boolean
 		Get
 			Return markasread
@@ -205,7 +205,7 @@ Public Class FwConfig : Inherits Config
 	End Property
 
 	<System.Xml.Serialization.XmlAttribute("removeattachments"), _
-	ComponentModel.Description("Remove attachments")> _
+	System.ComponentModel.Description("Remove attachments")> _
    Property RemovePictures() As Boolean
 		Get
 			Return removeattachments
@@ -217,7 +217,7 @@ Public Class FwConfig : Inherits Config
 
 
 	<System.Xml.Serialization.XmlElement("exts"), _
-ComponentModel.Description("Comma separated list of filename extensions of removed attachments")> _
+System.ComponentModel.Description("Comma separated list of filename extensions of removed attachments")> _
 		 Property Pictures() As String
 		Get
 			Return exts

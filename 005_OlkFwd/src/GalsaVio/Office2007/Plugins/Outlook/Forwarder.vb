@@ -26,7 +26,7 @@ Namespace GalsaVio.Office2007.Plugins.Outlook
                 LocStrings = Globalizer.GetInstance(CultureInfo.CurrentCulture.LCID, MuiFileName)
 
                 Me.RestoreConfig()
-                AddToContextMenu(Ol.OlObjectClass.olMailItem)
+                AddToContextMenu(Ol.OlObjectClass.olMail)
             Else
                 Me.SaveConfig()
             End If
@@ -42,7 +42,7 @@ Namespace GalsaVio.Office2007.Plugins.Outlook
             ' Only the first selected item is checked here. Mixed selections are filtered again in
             ' the loop.
             If outlook.ActiveExplorer().Selection.Count = 0 Or _
-                GetItemClass(outlook.ActiveExplorer().Selection(1)) <> Ol.OlObjectClass.olMailItem Then
+                GetItemClass(outlook.ActiveExplorer().Selection(1)) <> Ol.OlObjectClass.olMail Then
                 ShowMsg(LocStrings("SelMsg"), LocStrings("NTD"))
                 Exit Sub
             End If
@@ -82,16 +82,16 @@ Namespace GalsaVio.Office2007.Plugins.Outlook
                 For i = 1 To outlook.ActiveExplorer.Selection.Count
                     item = outlook.ActiveExplorer.Selection(i)
 
-                    If GetItemClass(item) = Ol.OlObjectClass.olMailItem Then
+                    If GetItemClass(item) = Ol.OlObjectClass.olMail Then
                         ForwardItem(item, WhereToSend)
                         count += 1
                     End If
                 Next
 
                 If count > 0 Then
-                    ShowMsg(String.Format(LocStrings("Forwarding"), count), LocStrings("Finished"), , office.MsoIconType.msoIconAlertInfo)
+                    ShowMsg(String.Format(LocStrings("Forwarding"), count), LocStrings("Finished"), office.MsoButtonSetType.msoButtonSetOK, office.MsoIconType.msoIconAlertInfo)
                 Else
-                    ShowMsg(LocStrings("Finished"), LocStrings("NTD"), , office.MsoIconType.msoIconAlertInfo)
+                    ShowMsg(LocStrings("Finished"), LocStrings("NTD"), office.MsoButtonSetType.msoButtonSetOK, office.MsoIconType.msoIconAlertInfo)
                 End If
 
             Catch ex As System.Exception
@@ -134,7 +134,7 @@ Namespace GalsaVio.Office2007.Plugins.Outlook
                 msg.FlagIcon = Ol.OlFlagIcon.olGreenFlagIcon
 
             Catch ex As System.Exception
-                ShowMsg(ex.ToString, Name, , office.MsoIconType.msoIconAlertCritical)
+                ShowMsg(ex.ToString, Name, office.MsoButtonSetType.msoButtonSetOK, office.MsoIconType.msoIconAlertCritical)
             End Try
 
             ' Outside the Try, so the original is marked read even when forwarding failed.
