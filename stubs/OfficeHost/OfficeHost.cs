@@ -298,9 +298,12 @@ namespace OfficeStandIn
 						((Button)ctrl).PerformClick();
 					else
 						((CheckBox)ctrl).Checked = !((CheckBox)ctrl).Checked;
-					// A button that closes its window hands on to the code that opened it.
+					// A button that closes its window hands on to the code that opened it; the
+					// window counts as new when it is shown again.
 					if (form.DialogResult == DialogResult.None)
 						ready.Set();
+					else
+						seen.Remove(form);
 					return;
 				}
 			Console.WriteLine("no button " + text);

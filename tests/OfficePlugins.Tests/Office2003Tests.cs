@@ -18,7 +18,7 @@ namespace OfficePlugins.Tests
 		{
 			run.Write("Office2003.Plugins.config", string.Format(
 				"<cfg LoadLocally=\"{0}\" LoadDeep=\"{1}\" DeployPluginsIn=\"{2}\"><path>Plugins</path>" +
-				"<type>OfficePlugin</type><type>CommandBarControl</type><srcmask>*.vb</srcmask><GenericDllPrefix>x</GenericDllPrefix></cfg>",
+				"<type>PluginList</type><type>CommandBarControl</type><srcmask>*.vb</srcmask><GenericDllPrefix>x</GenericDllPrefix></cfg>",
 				local ? "true" : "false", deep ? "true" : "false", place));
 		}
 

@@ -15,7 +15,7 @@ namespace OfficePlugins.Tests
 		private static void WriteConfig(HostRun run, bool local, string place, string runIn)
 		{
 			run.Write("Office2007.PluginsFW.config", string.Format(
-				"<PlugDispConfig locally=\"{0}\" deep=\"true\" deployIn=\"{1}\"><path>Plugins</path><type>OfficePlugin</type>" +
+				"<PlugDispConfig locally=\"{0}\" deep=\"true\" deployIn=\"{1}\"><path>Plugins</path><type>IOfficePlugin</type>" +
 				"<type>CommandBarControl</type><runIn>{2}</runIn><srcmask>*.vb</srcmask><prefix>x</prefix></PlugDispConfig>",
 				local ? "true" : "false", place, runIn));
 		}
@@ -40,7 +40,7 @@ namespace OfficePlugins.Tests
 			string output = run.Run("Outlook", "12.0", "bars");
 
 			Assert.Contains("Menu Bar\n  .Net Plugins for Office 2007 [!Place for plugins 2k7 buttons!]\n    &Configure [!Configure plugins 2k7 button!]\n" +
-				"    Hello, Any Programs [!Button for Hello, Any Programs!]\n    Hello, Outlook [!Button for Hello, Outlook!]\n", output);
+				"    Forward eMails [!Button for Forward eMails!]\n    Hello, Any Programs [!Button for Hello, Any Programs!]\n    Hello, Outlook [!Button for Hello, Outlook!]\n", output);
 		}
 
 		[Theory]
@@ -75,7 +75,8 @@ namespace OfficePlugins.Tests
 
 			Assert.Contains("Hello, Outlook: Called from Outlook\nInspector: A note", output);
 			Assert.Contains("GalsaVio_Plugins_I\n  Hello, Outlook [!Button for Hello, Outlook!]\nI'm in Inspector: Subject:\nA note\n", output);
-			Assert.Contains("Context Menu\n  Hello, Outlook [!Button for Hello, Outlook!]\nHello, Outlook: Called from Outlook\nContext Menu\nquit", output);
+			Assert.Contains("Context Menu\n  Hello, Outlook [!Button for Hello, Outlook!]\nHello, Outlook: Called from Outlook\n" +
+				"Context Menu\n  Forward eMails [!Button for Forward eMails!]\nquit", output);
 		}
 
 		[Fact]
