@@ -25,8 +25,12 @@ namespace OfficeStandIn
 		private ArrayList items = new ArrayList();
 		private CommandBars inspectorBars;
 		private CommandBar contextMenu;
+		/// <summary>Word's popup while it waits for the user's choice.</summary>
+		private CommandBar popup;
 		/// <summary>Set when the host waits for the next command: the last one is done, or it opened a window.</summary>
 		private AutoResetEvent ready = new AutoResetEvent(false);
+		/// <summary>The command closed a window or popup: the code that opened it goes on and tells when it is done.</summary>
+		private bool handedBack;
 
 		[STAThread]
 		public static int Main(string[] args)
@@ -54,6 +58,7 @@ namespace OfficeStandIn
 					addIn = (IDTExtensibility2)Activator.CreateInstance(type);
 
 			invoker.CreateControl();
+			CommandBar.ShowPopupToUser = ShowPopup;
 			System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer();
 			timer.Interval = 100;
 			timer.Tick += new EventHandler(PrintNewWindows);
@@ -97,21 +102,27 @@ namespace OfficeStandIn
 					case "close": inspectorBars = null; break;
 					case "address": Address(rest); break;
 					case "items": PrintItems(); break;
+					case "type": Word.Selection.TypeText(line.Substring(Math.Min(line.Length, 5)).Replace("\\r", "\r")); break;
+					case "doc": PrintDocument(); break;
+					case "autotext": Word.NormalTemplate.AutoTextEntries.Add(rest, Word.Selection.Range); break;
+					case "key": Key(rest); break;
+					case "escape": handedBack = popup != null; popup = null; break;
 					case "set": Set(rest); break;
 					case "show": PrintWindow(TopWindow()); break;
 					case "quit": Quit(); break;
 					default: Console.WriteLine("commands: bars, click CAPTION, press BUTTON, select NODE, set PROPERTY VALUE, show, quit;" +
 						" Outlook: add mail SUBJECT | BODY | FILES, add note|task SUBJECT, address LIST ADDRESS NAME, items," +
-						" select N..., open N, close, rightclick"); break;
+						" select N..., open N, close, rightclick; Word: type TEXT, doc, autotext NAME, key KEYS, escape"); break;
 				}
 			}
 			catch (Exception e)
 			{
 				Console.WriteLine("{0}: {1}", line, e);
-				verb = "";
+				handedBack = false;
 			}
-			if (verb != "press")
+			if (!handedBack)
 				ready.Set();
+			handedBack = false;
 		}
 
 		private void Quit()
@@ -128,6 +139,9 @@ namespace OfficeStandIn
 			}
 			Console.WriteLine("quit; bars left:");
 			PrintBars();
+			if (app is Microsoft.Office.Interop.Word.Application)
+				foreach (Microsoft.Office.Interop.Word.KeyBinding binding in Word.KeyBindings)
+					Console.WriteLine("key binding left: {0} {1}", binding.KeyCode, binding.Command);
 			Console.Out.Flush();
 			Environment.Exit(0);
 		}
@@ -164,6 +178,8 @@ namespace OfficeStandIn
 		{
 			// The front window first: the context menu (closed by the click), the opened item, the main window.
 			ArrayList bars = new ArrayList();
+			if (popup != null)
+				bars.Add(popup);
 			if (contextMenu != null)
 				bars.Add(contextMenu);
 			contextMenu = null;
@@ -177,6 +193,8 @@ namespace OfficeStandIn
 				CommandBarControl ctrl = Find(bar.Controls, caption);
 				if (ctrl != null)
 				{
+					handedBack = popup != null;
+					popup = null;
 					ctrl.Execute();
 					return;
 				}
@@ -287,7 +305,6 @@ namespace OfficeStandIn
 			catch (InvalidOperationException e)
 			{
 				Console.WriteLine(e.Message);
-				ready.Set();
 				return;
 			}
 			foreach (Control ctrl in AllControls(form))
@@ -300,14 +317,69 @@ namespace OfficeStandIn
 						((CheckBox)ctrl).Checked = !((CheckBox)ctrl).Checked;
 					// A button that closes its window hands on to the code that opened it; the
 					// window counts as new when it is shown again.
-					if (form.DialogResult == DialogResult.None)
-						ready.Set();
-					else
+					if (form.DialogResult != DialogResult.None)
+					{
+						handedBack = true;
 						seen.Remove(form);
+					}
 					return;
 				}
 			Console.WriteLine("no button " + text);
+		}
+
+		/// <summary>Shows Word's popup and waits, taking commands, until the user clicks an entry or escapes.</summary>
+		private void ShowPopup(CommandBar bar)
+		{
+			popup = bar;
+			Console.WriteLine("[popup] " + bar.Name);
+			PrintControls(bar.Controls, "  ");
 			ready.Set();
+			while (popup != null)
+			{
+				Application.DoEvents();
+				Thread.Sleep(10);
+			}
+		}
+
+		private Microsoft.Office.Interop.Word.Application Word
+		{
+			get { return (Microsoft.Office.Interop.Word.Application)app; }
+		}
+
+		/// <summary>Prints the document with "|" at the insertion point, or [...] around the selection.</summary>
+		private void PrintDocument()
+		{
+			Microsoft.Office.Interop.Word.Selection sel = Word.Selection;
+			object start = 0;
+			object end = Word.ActiveDocument.Characters.Count;
+			string text = Word.ActiveDocument.Range(ref start, ref end).Text;
+			text = sel.Start == sel.End ? text.Insert(sel.Start, "|") : text.Insert(sel.End, "]").Insert(sel.Start, "[");
+			Console.WriteLine("[doc] " + text.Replace("\r", "\\r"));
+		}
+
+		/// <summary>Presses keys such as Ctrl+Space: the macro bound to them runs.</summary>
+		private void Key(string keys)
+		{
+			int code = 0;
+			foreach (string key in keys.Split('+'))
+				switch (key.ToLower())
+				{
+					case "ctrl": code += (int)Microsoft.Office.Interop.Word.WdKey.wdKeyControl; break;
+					case "shift": code += (int)Microsoft.Office.Interop.Word.WdKey.wdKeyShift; break;
+					case "alt": code += (int)Microsoft.Office.Interop.Word.WdKey.wdKeyAlt; break;
+					case "space": code += (int)Microsoft.Office.Interop.Word.WdKey.wdKeySpacebar; break;
+					default: code += char.ToUpper(key[0]); break;
+				}
+			foreach (Microsoft.Office.Interop.Word.KeyBinding binding in Word.KeyBindings)
+				if (binding.KeyCode == code)
+				{
+					object none = Type.Missing;
+					Word.Run(binding.Command, ref none, ref none, ref none, ref none, ref none, ref none, ref none, ref none, ref none, ref none,
+						ref none, ref none, ref none, ref none, ref none, ref none, ref none, ref none, ref none, ref none,
+						ref none, ref none, ref none, ref none, ref none, ref none, ref none, ref none, ref none, ref none);
+					return;
+				}
+			Word.Selection.TypeText(code == (int)Microsoft.Office.Interop.Word.WdKey.wdKeySpacebar ? " " : "");
 		}
 
 		private Microsoft.Office.Interop.Outlook.Application Outlook

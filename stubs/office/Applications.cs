@@ -1,5 +1,5 @@
-// Stand-in for the application objects of Word and Excel (their interop assemblies) and for
-// the VBA extensibility library: what the add-ins use of them, kept in memory.
+// Stand-in for Excel's application object (its interop assembly), and what the stand-in
+// applications share: name, version, Assistant and bars, kept in memory.
 using System;
 using Microsoft.Office.Core;
 
@@ -38,18 +38,6 @@ namespace OfficeStandIn
 	}
 }
 
-namespace Microsoft.Office.Interop.Word
-{
-	public class Application : OfficeStandIn.HostApplication
-	{
-		private CommandBars bars = StandardBars();
-
-		public Application(string version) : base("Microsoft Word", version) { }
-
-		public CommandBars CommandBars { get { return bars; } }
-	}
-}
-
 namespace Microsoft.Office.Interop.Excel
 {
 	public class Application : OfficeStandIn.HostApplication
@@ -60,9 +48,4 @@ namespace Microsoft.Office.Interop.Excel
 
 		public CommandBars CommandBars { get { return bars; } }
 	}
-}
-
-namespace Microsoft.Vbe.Interop
-{
-	public enum vbext_ComponentType { vbext_ct_StdModule = 1, vbext_ct_ClassModule = 2, vbext_ct_MSForm = 3, vbext_ct_Document = 100 }
 }

@@ -1,5 +1,5 @@
-// Stand-in for Office's office.dll (Microsoft.Office.Core): command bars, buttons and the
-// Assistant, kept in memory. Balloons print "heading: text" to the console.
+// Stand-in for Office's office.dll (Microsoft.Office.Core): command bars, buttons (their Click
+// and OnAction macro), popups and the Assistant, kept in memory. Balloons print "heading: text".
 using System;
 using System.Collections;
 
@@ -17,6 +17,20 @@ namespace Microsoft.Office.Core
 	public class CommandBars : MarshalByRefObject, IEnumerable
 	{
 		private ArrayList bars = new ArrayList();
+		/// <summary>Runs a button's OnAction macro, where the application has macros (Word).</summary>
+		internal Func<string, object> Macros;
+
+		/// <summary>The first control with that tag, on any bar or in any popup.</summary>
+		public CommandBarControl FindControl(object Type, object Id, object Tag, object Visible)
+		{
+			foreach (CommandBar bar in bars)
+			{
+				CommandBarControl found = bar.Controls.Find((string)Tag);
+				if (found != null)
+					return found;
+			}
+			return null;
+		}
 
 		public CommandBar this[object Index]
 		{
@@ -86,7 +100,17 @@ namespace Microsoft.Office.Core
 			controls = new CommandBarControls(this);
 		}
 
+		/// <summary>Set by the host program: shows a popup to its user and returns once the user chose or dismissed.</summary>
+		public static Action<CommandBar> ShowPopupToUser;
+
+		internal CommandBars Owner { get { return owner; } }
 		public CommandBarControls Controls { get { return controls; } }
+
+		public void ShowPopup(object x, object y)
+		{
+			if (ShowPopupToUser != null)
+				ShowPopupToUser(this);
+		}
 
 		public void Delete()
 		{
@@ -145,6 +169,19 @@ namespace Microsoft.Office.Core
 		internal void Remove(CommandBarControl ctrl)
 		{
 			items.Remove(ctrl);
+		}
+
+		internal CommandBarControl Find(string tag)
+		{
+			foreach (CommandBarControl ctrl in items)
+			{
+				if (ctrl.Tag == tag)
+					return ctrl;
+				CommandBarControl found = ctrl is CommandBarPopup ? ((CommandBarPopup)ctrl).Controls.Find(tag) : null;
+				if (found != null)
+					return found;
+			}
+			return null;
 		}
 
 		public IEnumerator GetEnumerator()
@@ -207,6 +244,8 @@ namespace Microsoft.Office.Core
 			bool cancel = false;
 			if (Click != null)
 				Click(this, ref cancel);
+			if (OnAction != "" && parent != null && parent.Owner != null && parent.Owner.Macros != null)
+				parent.Owner.Macros(OnAction);
 		}
 	}
 
