@@ -5,8 +5,17 @@ using Microsoft.Office.Core;
 
 namespace OfficeStandIn
 {
+	/// <summary>What the stand-in's objects are: handed to plugins in other domains, and never let go.</summary>
+	public class RemoteObject : MarshalByRefObject
+	{
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
+	}
+
 	/// <summary>What every stand-in application has: its name, version and Assistant.</summary>
-	public class HostApplication : MarshalByRefObject
+	public class HostApplication : OfficeStandIn.RemoteObject
 	{
 		private string name;
 		private string version;
@@ -29,11 +38,6 @@ namespace OfficeStandIn
 			bars.Add("Menu Bar", MsoBarPosition.msoBarTop, true, false).Visible = true;
 			bars.Add("Standard", MsoBarPosition.msoBarTop, false, false).Visible = true;
 			return bars;
-		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
 		}
 	}
 }

@@ -14,7 +14,7 @@ namespace Microsoft.Office.Core
 
 	public delegate void _CommandBarButtonEvents_ClickEventHandler(CommandBarButton Ctrl, ref bool CancelDefault);
 
-	public class CommandBars : MarshalByRefObject, IEnumerable
+	public class CommandBars : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		private ArrayList bars = new ArrayList();
 		/// <summary>Runs a button's OnAction macro, where the application has macros (Word).</summary>
@@ -78,14 +78,9 @@ namespace Microsoft.Office.Core
 		{
 			return new ArrayList(bars).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class CommandBar : MarshalByRefObject
+	public class CommandBar : OfficeStandIn.RemoteObject
 	{
 		private CommandBars owner;
 		private CommandBarControls controls;
@@ -117,14 +112,9 @@ namespace Microsoft.Office.Core
 			if (owner != null)
 				owner.Remove(this);
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class CommandBarControls : MarshalByRefObject, IEnumerable
+	public class CommandBarControls : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		private CommandBar parent;
 		private ArrayList items = new ArrayList();
@@ -188,14 +178,9 @@ namespace Microsoft.Office.Core
 		{
 			return new ArrayList(items).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class CommandBarControl : MarshalByRefObject
+	public class CommandBarControl : OfficeStandIn.RemoteObject
 	{
 		internal CommandBar parent;
 		private string caption = "";
@@ -220,11 +205,6 @@ namespace Microsoft.Office.Core
 
 		public virtual void Execute()
 		{
-		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
 		}
 	}
 
@@ -262,19 +242,14 @@ namespace Microsoft.Office.Core
 		public CommandBarControls Controls { get { return bar.Controls; } }
 	}
 
-	public class Assistant : MarshalByRefObject
+	public class Assistant : OfficeStandIn.RemoteObject
 	{
 		public bool Visible;
 
 		public Balloon NewBalloon { get { return new Balloon(); } }
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class Balloon : MarshalByRefObject
+	public class Balloon : OfficeStandIn.RemoteObject
 	{
 		public string Heading = "";
 		public string Text = "";

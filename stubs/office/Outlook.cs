@@ -67,7 +67,7 @@ namespace Microsoft.Office.Interop.Outlook
 		}
 	}
 
-	public class Explorer : MarshalByRefObject
+	public class Explorer : OfficeStandIn.RemoteObject
 	{
 		private CommandBars bars = OfficeStandIn.HostApplication.StandardBars();
 		private Selection selection = new Selection();
@@ -84,24 +84,14 @@ namespace Microsoft.Office.Interop.Outlook
 		{
 			selection.items.Add(Item);
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class Explorers : MarshalByRefObject
+	public class Explorers : OfficeStandIn.RemoteObject
 	{
 		public event ExplorersEvents_NewExplorerEventHandler NewExplorer;
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class Selection : MarshalByRefObject, IEnumerable
+	public class Selection : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		internal ArrayList items = new ArrayList();
 
@@ -113,11 +103,6 @@ namespace Microsoft.Office.Interop.Outlook
 		{
 			return new ArrayList(items).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
 	public interface Inspector
@@ -128,7 +113,7 @@ namespace Microsoft.Office.Interop.Outlook
 	}
 
 	/// <summary>The window of an opened item; its caption is the item's subject.</summary>
-	public class InspectorClass : MarshalByRefObject, Inspector
+	public class InspectorClass : OfficeStandIn.RemoteObject, Inspector
 	{
 		private object item;
 		private CommandBars bars = OfficeStandIn.HostApplication.StandardBars();
@@ -141,14 +126,9 @@ namespace Microsoft.Office.Interop.Outlook
 		public string Caption { get { return ((OfficeStandIn.OutlookItem)item).Subject; } }
 		public CommandBars CommandBars { get { return bars; } }
 		public object CurrentItem { get { return item; } }
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class Inspectors : MarshalByRefObject
+	public class Inspectors : OfficeStandIn.RemoteObject
 	{
 		internal Inspector Active;
 
@@ -161,11 +141,6 @@ namespace Microsoft.Office.Interop.Outlook
 			if (NewInspector != null)
 				NewInspector(Active);
 			return Active;
-		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
 		}
 	}
 
@@ -211,7 +186,7 @@ namespace Microsoft.Office.Interop.Outlook
 		}
 	}
 
-	public class Attachments : MarshalByRefObject, IEnumerable
+	public class Attachments : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		internal ArrayList items = new ArrayList();
 
@@ -234,14 +209,9 @@ namespace Microsoft.Office.Interop.Outlook
 		{
 			return new ArrayList(items).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class Attachment : MarshalByRefObject
+	public class Attachment : OfficeStandIn.RemoteObject
 	{
 		private Attachments owner;
 		private string fileName;
@@ -258,27 +228,17 @@ namespace Microsoft.Office.Interop.Outlook
 		{
 			owner.items.Remove(this);
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
 	/// <summary>The MAPI session: its address lists.</summary>
-	public class NameSpace : MarshalByRefObject
+	public class NameSpace : OfficeStandIn.RemoteObject
 	{
 		private AddressLists addressLists = new AddressLists();
 
 		public AddressLists AddressLists { get { return addressLists; } }
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class AddressLists : MarshalByRefObject, IEnumerable
+	public class AddressLists : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		private ArrayList lists = new ArrayList();
 
@@ -310,14 +270,9 @@ namespace Microsoft.Office.Interop.Outlook
 		{
 			return new ArrayList(lists).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class AddressList : MarshalByRefObject
+	public class AddressList : OfficeStandIn.RemoteObject
 	{
 		private string name;
 		private AddressEntries entries = new AddressEntries();
@@ -329,14 +284,9 @@ namespace Microsoft.Office.Interop.Outlook
 
 		public string Name { get { return name; } }
 		public AddressEntries AddressEntries { get { return entries; } }
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class AddressEntries : MarshalByRefObject, IEnumerable
+	public class AddressEntries : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		private ArrayList entries = new ArrayList();
 
@@ -351,14 +301,9 @@ namespace Microsoft.Office.Interop.Outlook
 		{
 			return new ArrayList(entries).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class AddressEntry : MarshalByRefObject
+	public class AddressEntry : OfficeStandIn.RemoteObject
 	{
 		private string name;
 		private string address;
@@ -371,11 +316,6 @@ namespace Microsoft.Office.Interop.Outlook
 
 		public string Name { get { return name; } }
 		public string Address { get { return address; } }
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
 	public class NoteItem : OfficeStandIn.OutlookItem
@@ -394,7 +334,7 @@ namespace OfficeStandIn
 	using Microsoft.Office.Interop.Outlook;
 
 	/// <summary>What every stand-in Outlook item has: its class and subject.</summary>
-	public class OutlookItem : MarshalByRefObject
+	public class OutlookItem : OfficeStandIn.RemoteObject
 	{
 		private OlObjectClass itemClass;
 
@@ -405,10 +345,5 @@ namespace OfficeStandIn
 
 		public OlObjectClass Class { get { return itemClass; } }
 		public string Subject { get; set; } = "";
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 }

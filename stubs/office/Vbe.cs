@@ -10,7 +10,7 @@ namespace Microsoft.Vbe.Interop
 {
 	public enum vbext_ComponentType { vbext_ct_StdModule = 1, vbext_ct_ClassModule = 2, vbext_ct_MSForm = 3, vbext_ct_Document = 100 }
 
-	public class VBE : MarshalByRefObject
+	public class VBE : OfficeStandIn.RemoteObject
 	{
 		private VBProjects projects = new VBProjects();
 
@@ -28,14 +28,9 @@ namespace Microsoft.Vbe.Interop
 				}
 			throw new ArgumentException("The macro " + name + " cannot be found.");
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class VBProjects : MarshalByRefObject, IEnumerable
+	public class VBProjects : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		private ArrayList projects = new ArrayList(new object[] { new VBProject("Normal") });
 
@@ -51,14 +46,9 @@ namespace Microsoft.Vbe.Interop
 		{
 			return new ArrayList(projects).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class VBProject : MarshalByRefObject
+	public class VBProject : OfficeStandIn.RemoteObject
 	{
 		private string name;
 		private VBComponents components = new VBComponents();
@@ -70,14 +60,9 @@ namespace Microsoft.Vbe.Interop
 
 		public string Name { get { return name; } }
 		public VBComponents VBComponents { get { return components; } }
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class VBComponents : MarshalByRefObject, IEnumerable
+	public class VBComponents : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		private ArrayList components = new ArrayList();
 
@@ -100,14 +85,9 @@ namespace Microsoft.Vbe.Interop
 		{
 			return new ArrayList(components).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class VBComponent : MarshalByRefObject
+	public class VBComponent : OfficeStandIn.RemoteObject
 	{
 		private CodeModule code = new CodeModule();
 
@@ -118,14 +98,9 @@ namespace Microsoft.Vbe.Interop
 
 		public string Name { get; set; }
 		public CodeModule CodeModule { get { return code; } }
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class CodeModule : MarshalByRefObject
+	public class CodeModule : OfficeStandIn.RemoteObject
 	{
 		private ArrayList lines = new ArrayList();
 		private Hashtable variables = new Hashtable(StringComparer.OrdinalIgnoreCase);
@@ -184,11 +159,6 @@ namespace Microsoft.Vbe.Interop
 				if (Regex.IsMatch(((string)lines[i]).Trim(), "^(Sub|Function) " + Regex.Escape(name) + @"\(\)", RegexOptions.IgnoreCase))
 					return i;
 			return -1;
-		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
 		}
 	}
 }

@@ -70,20 +70,15 @@ namespace Microsoft.Office.Interop.Word
 		}
 	}
 
-	public class Template : MarshalByRefObject
+	public class Template : OfficeStandIn.RemoteObject
 	{
 		private AutoTextEntries entries = new AutoTextEntries();
 
 		public string Name { get { return "Normal.dot"; } }
 		public AutoTextEntries AutoTextEntries { get { return entries; } }
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class AutoTextEntries : MarshalByRefObject, IEnumerable
+	public class AutoTextEntries : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		private ArrayList entries = new ArrayList();
 
@@ -98,14 +93,9 @@ namespace Microsoft.Office.Interop.Word
 		{
 			return new ArrayList(entries).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class AutoTextEntry : MarshalByRefObject
+	public class AutoTextEntry : OfficeStandIn.RemoteObject
 	{
 		private string name;
 		private string value;
@@ -121,7 +111,7 @@ namespace Microsoft.Office.Interop.Word
 	}
 
 	/// <summary>The document's text, which always ends with a paragraph mark, and its selection.</summary>
-	public class Document : MarshalByRefObject
+	public class Document : OfficeStandIn.RemoteObject
 	{
 		internal string text = "\r";
 		internal Selection selection;
@@ -139,15 +129,10 @@ namespace Microsoft.Office.Interop.Word
 		{
 			return new Range(this, Convert.ToInt32(Start), Convert.ToInt32(End));
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
 	/// <summary>The window lays the text out in one line of fixed-width characters.</summary>
-	public class Window : MarshalByRefObject
+	public class Window : OfficeStandIn.RemoteObject
 	{
 		public void GetPoint(out int ScreenPixelsLeft, out int ScreenPixelsTop, out int ScreenPixelsWidth, out int ScreenPixelsHeight, object obj)
 		{
@@ -159,7 +144,7 @@ namespace Microsoft.Office.Interop.Word
 		}
 	}
 
-	public class Range : MarshalByRefObject
+	public class Range : OfficeStandIn.RemoteObject
 	{
 		protected Document document;
 		protected int start;
@@ -198,14 +183,9 @@ namespace Microsoft.Office.Interop.Word
 				xml += "<w:p><w:r><w:t>" + SecurityElement.Escape(paragraph) + "</w:t></w:r></w:p>";
 			return xml + "</w:body></w:wordDocument>";
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class Characters : MarshalByRefObject, IEnumerable
+	public class Characters : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		private Document document;
 		private int start;
@@ -292,7 +272,7 @@ namespace Microsoft.Office.Interop.Word
 		}
 	}
 
-	public class KeyBindings : MarshalByRefObject, IEnumerable
+	public class KeyBindings : OfficeStandIn.RemoteObject, IEnumerable
 	{
 		private ArrayList bindings = new ArrayList();
 
@@ -312,14 +292,9 @@ namespace Microsoft.Office.Interop.Word
 		{
 			return new ArrayList(bindings).GetEnumerator();
 		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
-		}
 	}
 
-	public class KeyBinding : MarshalByRefObject
+	public class KeyBinding : OfficeStandIn.RemoteObject
 	{
 		private KeyBindings owner;
 		private string command;
@@ -338,11 +313,6 @@ namespace Microsoft.Office.Interop.Word
 		public void Clear()
 		{
 			owner.Remove(this);
-		}
-
-		public override object InitializeLifetimeService()
-		{
-			return null;
 		}
 	}
 }
