@@ -59,7 +59,9 @@ namespace GalsaVio.Office2003
 				module = modules.Add(Microsoft.Vbe.Interop.vbext_ComponentType.vbext_ct_StdModule);
 				module.Name = KeysModuleName;
 			}
-			module.CodeModule.AddFromString(string.Format("Sub {0}()\r\nCommandBars.FindControl(Tag:=\"{1}\").Execute\r\nEnd Sub", macro, Menu_Item.Tag));
+			// A reload finds the macro written at the first start.
+			if (module.CodeModule.get_Lines(1, module.CodeModule.CountOfLines).IndexOf("Sub " + macro + "()") == -1)
+				module.CodeModule.AddFromString(string.Format("Sub {0}()\r\nCommandBars.FindControl(Tag:=\"{1}\").Execute\r\nEnd Sub", macro, Menu_Item.Tag));
 
 			object shift = key.Shift ? Word.WdKey.wdKeyShift : (object)0;
 			object ctrl = key.Ctrl ? Word.WdKey.wdKeyControl : (object)0;

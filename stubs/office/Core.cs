@@ -6,8 +6,8 @@ using System.Collections;
 namespace Microsoft.Office.Core
 {
 	public enum MsoControlType { msoControlButton = 1, msoControlPopup = 10 }
-	public enum MsoBarPosition { msoBarLeft = 0, msoBarTop = 1, msoBarRight = 2, msoBarBottom = 3, msoBarFloating = 4, msoBarPopup = 5, msoBarMenuBar = 6 }
-	public enum MsoBalloonButtonType { msoBalloonButtonYesToAll = -15, msoBalloonButtonOptions = -14, msoBalloonButtonTips = -13, msoBalloonButtonClose = -12, msoBalloonButtonSnooze = -11, msoBalloonButtonSearch = -10, msoBalloonButtonIgnore = -9, msoBalloonButtonAbort = -8, msoBalloonButtonRetry = -7, msoBalloonButtonNext = -6, msoBalloonButtonBack = -5, msoBalloonButtonNo = -4, msoBalloonButtonYes = -3, msoBalloonButtonCancel = -2, msoBalloonButtonOK = -1, msoBalloonButtonNull = 0 }
+	public enum MsoBarPosition { msoBarTop = 1, msoBarPopup = 5, msoBarMenuBar = 6 }
+	public enum MsoBalloonButtonType { msoBalloonButtonOK = -1 }
 	public enum MsoButtonSetType { msoButtonSetNone = 0, msoButtonSetOK = 1, msoButtonSetCancel = 2, msoButtonSetOkCancel = 3, msoButtonSetYesNo = 4, msoButtonSetYesNoCancel = 5, msoButtonSetBackClose = 6, msoButtonSetNextClose = 7, msoButtonSetBackNextClose = 8, msoButtonSetRetryCancel = 9, msoButtonSetAbortRetryIgnore = 10, msoButtonSetSearchClose = 11, msoButtonSetBackNextSnooze = 12, msoButtonSetTipsOptionsClose = 13, msoButtonSetYesAllNoCancel = 14 }
 	public enum MsoIconType { msoIconNone = 0, msoIconAlert = 2, msoIconTip = 3, msoIconAlertInfo = 4, msoIconAlertWarning = 5, msoIconAlertQuery = 6, msoIconAlertCritical = 7 }
 	public enum MsoModeType { msoModeModal = 0, msoModeAutoDown = 1, msoModeModeless = 2 }
@@ -36,16 +36,12 @@ namespace Microsoft.Office.Core
 		{
 			get
 			{
-				if (Index is int)
-					return (CommandBar)bars[(int)Index - 1];
 				foreach (CommandBar bar in bars)
 					if (bar.Name == (string)Index)
 						return bar;
 				throw new ArgumentException("No command bar named " + Index);
 			}
 		}
-
-		public int Count { get { return bars.Count; } }
 
 		public CommandBar ActiveMenuBar
 		{
@@ -132,28 +128,11 @@ namespace Microsoft.Office.Core
 			else
 				ctrl = new CommandBarButton();
 			ctrl.parent = parent;
-			if (Parameter is string)
-				ctrl.Parameter = (string)Parameter;
 			if (Before is int)
 				items.Insert((int)Before - 1, ctrl);
 			else
 				items.Add(ctrl);
 			return ctrl;
-		}
-
-		public int Count { get { return items.Count; } }
-
-		public CommandBarControl this[object Index]
-		{
-			get
-			{
-				if (Index is int)
-					return (CommandBarControl)items[(int)Index - 1];
-				foreach (CommandBarControl ctrl in items)
-					if (ctrl.Caption == (string)Index)
-						return ctrl;
-				throw new ArgumentException("No control " + Index);
-			}
 		}
 
 		internal void Remove(CommandBarControl ctrl)
@@ -186,15 +165,10 @@ namespace Microsoft.Office.Core
 		private string caption = "";
 		public string Tag { get; set; } = "";
 		public string TooltipText { get; set; } = "";
-		public string Parameter { get; set; } = "";
 		public string OnAction { get; set; } = "";
 		public bool Visible { get; set; } = true;
-		public bool Enabled { get; set; } = true;
-		public bool BeginGroup { get; set; }
 
 		public string Caption { get { return caption; } set { caption = value; } }
-
-		public CommandBar Parent { get { return parent; } }
 
 		public void Delete(object Temporary)
 		{

@@ -7,10 +7,10 @@ using Microsoft.Office.Core;
 
 namespace Microsoft.Office.Interop.Outlook
 {
-	public enum OlObjectClass { olAppointment = 26, olContact = 40, olMail = 43, olNote = 44, olTask = 48, olSelection = 74 }
+	public enum OlObjectClass { olMail = 43, olNote = 44, olTask = 48, olSelection = 74 }
 	public enum OlItemType { olMailItem = 0, olTaskItem = 3, olNoteItem = 5 }
-	public enum OlBodyFormat { olFormatUnspecified = 0, olFormatPlain = 1, olFormatHTML = 2, olFormatRichText = 3 }
-	public enum OlFlagIcon { olNoFlagIcon = 0, olPurpleFlagIcon = 1, olOrangeFlagIcon = 2, olGreenFlagIcon = 3, olYellowFlagIcon = 4, olBlueFlagIcon = 5, olRedFlagIcon = 6 }
+	public enum OlBodyFormat { olFormatPlain = 1, olFormatHTML = 2, olFormatRichText = 3 }
+	public enum OlFlagIcon { olNoFlagIcon = 0, olGreenFlagIcon = 3 }
 
 	public delegate void ExplorersEvents_NewExplorerEventHandler(Explorer Explorer);
 	public delegate void InspectorsEvents_NewInspectorEventHandler(Inspector Inspector);
@@ -91,25 +91,19 @@ namespace Microsoft.Office.Interop.Outlook
 		public event ExplorersEvents_NewExplorerEventHandler NewExplorer;
 	}
 
-	public class Selection : OfficeStandIn.RemoteObject, IEnumerable
+	public class Selection : OfficeStandIn.RemoteObject
 	{
 		internal ArrayList items = new ArrayList();
 
 		public int Count { get { return items.Count; } }
 
 		public object this[object Index] { get { return items[Convert.ToInt32(Index) - 1]; } }
-
-		public IEnumerator GetEnumerator()
-		{
-			return new ArrayList(items).GetEnumerator();
-		}
 	}
 
 	public interface Inspector
 	{
 		string Caption { get; }
 		CommandBars CommandBars { get; }
-		object CurrentItem { get; }
 	}
 
 	/// <summary>The window of an opened item; its caption is the item's subject.</summary>
@@ -125,7 +119,6 @@ namespace Microsoft.Office.Interop.Outlook
 
 		public string Caption { get { return ((OfficeStandIn.OutlookItem)item).Subject; } }
 		public CommandBars CommandBars { get { return bars; } }
-		public object CurrentItem { get { return item; } }
 	}
 
 	public class Inspectors : OfficeStandIn.RemoteObject

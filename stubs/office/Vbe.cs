@@ -8,7 +8,7 @@ using Microsoft.Office.Core;
 
 namespace Microsoft.Vbe.Interop
 {
-	public enum vbext_ComponentType { vbext_ct_StdModule = 1, vbext_ct_ClassModule = 2, vbext_ct_MSForm = 3, vbext_ct_Document = 100 }
+	public enum vbext_ComponentType { vbext_ct_StdModule = 1 }
 
 	public class VBE : OfficeStandIn.RemoteObject
 	{

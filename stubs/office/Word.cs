@@ -9,12 +9,12 @@ using Microsoft.Office.Core;
 
 namespace Microsoft.Office.Interop.Word
 {
-	public enum WdSelectionType { wdNoSelection = 0, wdSelectionIP = 1, wdSelectionNormal = 2 }
+	public enum WdSelectionType { wdSelectionIP = 1, wdSelectionNormal = 2 }
 	public enum WdCollapseDirection { wdCollapseEnd = 0, wdCollapseStart = 1 }
-	public enum WdConstants { wdBackward = -1073741823, wdForward = 1073741823 }
+	public enum WdConstants { wdBackward = -1073741823 }
 	public enum WdInformation { wdActiveEndPageNumber = 3 }
 	public enum WdKey { wdKeySpacebar = 32, wdKeyShift = 256, wdKeyControl = 512, wdKeyAlt = 1024 }
-	public enum WdKeyCategory { wdKeyCategoryNil = -1, wdKeyCategoryDisable = 0, wdKeyCategoryCommand = 1, wdKeyCategoryMacro = 2 }
+	public enum WdKeyCategory { wdKeyCategoryMacro = 2 }
 
 	public class Application : OfficeStandIn.HostApplication
 	{
@@ -84,7 +84,7 @@ namespace Microsoft.Office.Interop.Word
 
 		public AutoTextEntry Add(string Name, Range Range)
 		{
-			AutoTextEntry entry = new AutoTextEntry(Name, Range.Text);
+			AutoTextEntry entry = new AutoTextEntry(Name);
 			entries.Add(entry);
 			return entry;
 		}
@@ -98,16 +98,13 @@ namespace Microsoft.Office.Interop.Word
 	public class AutoTextEntry : OfficeStandIn.RemoteObject
 	{
 		private string name;
-		private string value;
 
-		internal AutoTextEntry(string name, string value)
+		internal AutoTextEntry(string name)
 		{
 			this.name = name;
-			this.value = value;
 		}
 
 		public string Name { get { return name; } }
-		public string Value { get { return value; } }
 	}
 
 	/// <summary>The document's text, which always ends with a paragraph mark, and its selection.</summary>
