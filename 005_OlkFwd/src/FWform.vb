@@ -213,6 +213,9 @@ Public Class FWform
         Dim AddressEntry As Microsoft.Office.Interop.Outlook.AddressEntry
         Dim AddressEntryLine As DataRow
 
+        ' Mono's DataGrid takes no new current row once its bound table has been cleared, so the
+        ' grid lets go of the table while it is refilled.
+        AddressEntries.DataSource = Nothing
         ' Rows are cleared but the columns are kept, so the table can be reused for each list.
         AddressEntriesTable.Clear()
 

@@ -13,7 +13,7 @@ using Microsoft.Office.Core;
 
 namespace OfficeStandIn
 {
-	public class OfficeHost
+	public class OfficeHost : MarshalByRefObject
 	{
 		private delegate void Command(string line);
 
@@ -31,6 +31,8 @@ namespace OfficeStandIn
 		private AutoResetEvent ready = new AutoResetEvent(false);
 		/// <summary>The command closed a window or popup: the code that opened it goes on and tells when it is done.</summary>
 		private bool handedBack;
+		/// <summary>The host's hand in each domain that the add-in made for its plugins, by domain.</summary>
+		private Hashtable hands = new Hashtable();
 
 		[STAThread]
 		public static int Main(string[] args)
@@ -57,12 +59,8 @@ namespace OfficeStandIn
 				if (type.IsDefined(typeof(ProgIdAttribute), false) && typeof(IDTExtensibility2).IsAssignableFrom(type))
 					addIn = (IDTExtensibility2)Activator.CreateInstance(type);
 
-			invoker.CreateControl();
 			CommandBar.ShowPopupToUser = ShowPopup;
-			System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer();
-			timer.Interval = 100;
-			timer.Tick += new EventHandler(PrintNewWindows);
-			timer.Start();
+			Watch(ready);
 			Thread reader = new Thread(new ThreadStart(ReadCommands));
 			reader.IsBackground = true;
 			reader.Start();
@@ -75,12 +73,75 @@ namespace OfficeStandIn
 			Application.Run();
 		}
 
+		/// <summary>Watches this domain's windows from the calling (UI) thread: a new one is printed and wakes the reader.</summary>
+		public void Watch(AutoResetEvent ready)
+		{
+			this.ready = ready;
+			invoker.CreateControl();
+			System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer();
+			timer.Interval = 100;
+			timer.Tick += new EventHandler(PrintNewWindows);
+			timer.Start();
+		}
+
 		private void ReadCommands()
 		{
 			string line;
 			while (ready.WaitOne() && (line = Console.ReadLine()) != null)
-				invoker.BeginInvoke(new Command(Execute), new object[] { line.Trim() });
-			invoker.BeginInvoke(new Command(Execute), new object[] { "quit" });
+				Front(line.Trim()).Take(line.Trim());
+			Take("quit");
+		}
+
+		/// <summary>Takes a command on the UI thread, in this hand's domain.</summary>
+		public void Take(string line)
+		{
+			invoker.BeginInvoke(new Command(Execute), new object[] { line });
+		}
+
+		public bool ShowsWindow
+		{
+			get { return seen.Count > 0; }
+		}
+
+		/// <summary>
+		/// Who takes a command: for the verbs that work on windows, a plugins' domain while one of its
+		/// windows is open (the host's own loop waits for it then), else the host.
+		/// </summary>
+		private OfficeHost Front(string line)
+		{
+			if (Array.IndexOf(new string[] { "press", "select", "set", "show" }, line.Split(' ')[0]) >= 0)
+				foreach (OfficeHost hand in hands.Values)
+					if (hand.ShowsWindow)
+						return hand;
+			return this;
+		}
+
+		/// <summary>
+		/// Puts a hand into each domain that the add-in holds for its plugins (in a field of an object
+		/// it holds), so that the windows opened there are printed and take commands too.
+		/// </summary>
+		private void ReachPluginDomains()
+		{
+			Hashtable found = new Hashtable();
+			foreach (FieldInfo held in addIn.GetType().GetFields(BindingFlags.NonPublic | BindingFlags.Instance))
+			{
+				object holder = held.GetValue(addIn);
+				if (holder != null)
+					foreach (FieldInfo field in holder.GetType().GetFields(BindingFlags.NonPublic | BindingFlags.Instance))
+					{
+						AppDomain domain = field.GetValue(holder) as AppDomain;
+						if (domain == null || domain == AppDomain.CurrentDomain)
+							continue;
+						OfficeHost hand = (OfficeHost)hands[domain];
+						if (hand == null)
+						{
+							hand = (OfficeHost)domain.CreateInstanceFromAndUnwrap(typeof(OfficeHost).Assembly.Location, typeof(OfficeHost).FullName);
+							hand.Watch(ready);
+						}
+						found[domain] = hand;
+					}
+			}
+			hands = found;
 		}
 
 		private void Execute(string line)
@@ -176,6 +237,7 @@ namespace OfficeStandIn
 
 		private void Click(string caption)
 		{
+			ReachPluginDomains();
 			// The front window first: the context menu (closed by the click), the opened item, the main window.
 			ArrayList bars = new ArrayList();
 			if (popup != null)
@@ -232,6 +294,7 @@ namespace OfficeStandIn
 		private void PrintNewWindows(object sender, EventArgs e)
 		{
 			ArrayList visible = new ArrayList();
+			bool opened = false;
 			foreach (Form form in Application.OpenForms)
 				if (form.Visible)
 				{
@@ -239,10 +302,12 @@ namespace OfficeStandIn
 					if (!seen.Contains(form))
 					{
 						PrintWindow(form);
-						ready.Set();
+						opened = true;
 					}
 				}
 			seen = visible;
+			if (opened)
+				ready.Set();
 		}
 
 		/// <summary>Prints a window: its title, its message, then its controls.</summary>

@@ -9,13 +9,15 @@ Public Class ForwarderTests
 
     Private Shared Function With2003() As HostRun
         Dim run As New HostRun("Office2003", "Office2003.Plugins.dll")
-        run.Write("Office2003.Plugins.config", "<cfg LoadLocally=""true"" LoadDeep=""true"" DeployPluginsIn=""Button""><path>Plugins</path></cfg>")
+        run.Write("Office2003.Plugins.config", "<cfg LoadLocally=""true"" LoadDeep=""true"" DeployPluginsIn=""Button""><path>Plugins</path>" &
+            "<type>PluginList</type><type>CommandBarControl</type></cfg>")
         Return run
     End Function
 
     Private Shared Function With2007() As HostRun
         Dim run As New HostRun("Office2007", "Office2007.PluginsFW.dll")
-        run.Write("Office2007.PluginsFW.config", "<PlugDispConfig locally=""true"" deep=""true"" deployIn=""Button""><path>Plugins</path><runIn>*</runIn><prefix>x</prefix></PlugDispConfig>")
+        run.Write("Office2007.PluginsFW.config", "<PlugDispConfig locally=""true"" deep=""true"" deployIn=""Button""><path>Plugins</path>" &
+            "<type>IOfficePlugin</type><type>CommandBarControl</type><runIn>*</runIn><prefix>®!you can remove this file!™</prefix></PlugDispConfig>")
         Return run
     End Function
 
@@ -29,17 +31,17 @@ Public Class ForwarderTests
     Public Sub Forward2003SendsTheSelectedMailsToTheChosenRecipients()
         Dim run As HostRun = With2003()
         Dim output As String = run.Run("Outlook", "11.0", Commands("select 1 2 3", "click Forward eMail[s]",
-            "select bob@y.org", "press Add", "press OK", "items"))
+            "select bob@y.org", "press Add", "select Global", "select all@z.org", "press Add", "press OK", "items"))
 
         Assert.Contains("  Row: ann@x.org | Ann" & vbLf & "  Row: bob@y.org | Bob" & vbLf, output)
         Assert.Contains("  List: Contacts (selected)" & vbLf & "  List: Global" & vbLf, output)
         Assert.Contains("Forwarding of 2 messages: Finished", output)
         Assert.Contains("1: olMail First [olGreenFlagIcon, read]" & vbLf & "2: olMail Second [olGreenFlagIcon, read]" & vbLf, output)
-        Assert.Contains("sent to bob@y.org: First [b.pdf]" & vbLf & "sent to bob@y.org: Second []" & vbLf, output)
-        Assert.Contains("<addresses>bob@y.org</addresses>", run.ReadUnicode("Plugins/&Forward eMail[s].config"))
+        Assert.Contains("sent to bob@y.org;all@z.org: First [b.pdf]" & vbLf & "sent to bob@y.org;all@z.org: Second []" & vbLf, output)
+        Assert.Contains("<addresses>bob@y.org;all@z.org</addresses>", run.ReadUnicode("Plugins/&Forward eMail[s].config"))
 
         output = run.Run("Outlook", "11.0", Commands("select 2", "click Forward eMail[s]", "press OK", "items"))
-        Assert.Contains("sent to bob@y.org: Second []", output)
+        Assert.Contains("sent to all@z.org;bob@y.org: Second []", output)
     End Sub
 
     <Fact>
@@ -59,11 +61,11 @@ Public Class ForwarderTests
     <Fact>
     Public Sub Forward2007UsesItsMuiAndAsksForMailsFirst()
         Dim run As HostRun = With2007()
-        Dim output As String = run.Run("Outlook", "12.0", Commands("select 3 1", "click Forward eMails",
+        Dim output As String = run.Run("Outlook", "12.0", Commands("click Forward eMails", "select 3 1", "click Forward eMails",
             "select 1 2", "click Forward eMails", "select ann@x.org", "press Add", "press OK", "items"))
 
-        Assert.Contains("Nothing to do: Select the mails to forward first" & vbLf & "[window] Forward eMails" & vbLf, output)
-        Assert.Contains("  CheckBox: Drop attachments" & vbLf & "  CheckBox: Mark forwarded mails as read" & vbLf, output)
+        Assert.Contains("Nothing to do: Select the mails to forward first" & vbLf & "Nothing to do: Select the mails to forward first" & vbLf & "[window] Forward eMails" & vbLf, output)
+        Assert.Contains("  CheckBox: Drop attachments" & vbLf & "  CheckBox: Mark as read" & vbLf, output)
         Assert.Contains("Forwarding finished: 2 mail(s) forwarded", output)
         Assert.Contains("sent to ann@x.org: First [b.pdf]" & vbLf & "sent to ann@x.org: Second []" & vbLf, output)
         Assert.Contains("<addresses>ann@x.org</addresses>", run.ReadUnicode("Plugins/Forward eMails.config"))

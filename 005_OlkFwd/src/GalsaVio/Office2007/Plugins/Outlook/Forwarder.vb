@@ -41,7 +41,7 @@ Namespace GalsaVio.Office2007.Plugins.Outlook
 
             ' Only the first selected item is checked here. Mixed selections are filtered again in
             ' the loop.
-            If outlook.ActiveExplorer().Selection.Count = 0 Or _
+            If outlook.ActiveExplorer().Selection.Count = 0 OrElse _
                 GetItemClass(outlook.ActiveExplorer().Selection(1)) <> Ol.OlObjectClass.olMail Then
                 ShowMsg(LocStrings("SelMsg"), LocStrings("NTD"))
                 Exit Sub
