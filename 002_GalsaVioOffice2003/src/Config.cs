@@ -9,6 +9,7 @@ namespace GalsaVio.Office2003
 	/// <summary>
 	/// Summary description for Config.
 	/// </summary>
+	[Serializable]
 	public abstract class Config
 	{
 		/// <summary>

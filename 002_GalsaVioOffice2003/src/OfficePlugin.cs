@@ -105,7 +105,8 @@ namespace GalsaVio.Office2003
 
 		/// <summary>
 		/// Takes the host and the plugins control: the plugin's button is put into the control (one
-		/// that carries its tag is reused). Null for both lets go of the host and the button.
+		/// that carries its tag is reused). Null for both lets go of the host and the button, whose
+		/// caption Config still reads when the plugin saves.
 		/// </summary>
 		public virtual void InitializePlugin(object App, Microsoft.Office.Core.CommandBarControl Menu)
 		{
@@ -113,7 +114,8 @@ namespace GalsaVio.Office2003
 			oMenu = Menu;
 			if (App == null || Menu == null)
 			{
-				Menu_Item = null;
+				if (Menu_Item != null)
+					Menu_Item.Click -= new Microsoft.Office.Core._CommandBarButtonEvents_ClickEventHandler(OnOpenItem);
 				return;
 			}
 			appName = App.GetType().InvokeMember("Name",BindingFlags.GetProperty,null,App,null).ToString();

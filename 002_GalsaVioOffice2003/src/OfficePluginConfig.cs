@@ -6,6 +6,7 @@ namespace GalsaVio.Office2003
 	/// <summary>
 	/// Settings saved as XML; Caption is stored as the "caption" attribute.
 	/// </summary>
+	[System.Serializable]
 	public class OfficePluginConfig:Config
 	{
 		private string caption="";

@@ -157,7 +157,7 @@ namespace GalsaVio.Office2007.PluginsFW
 		private bool CreatePluginsMenuControl()
 		{
 			CommandBar place = stdBar;
-			string caption = Local("pluginsButtonName", pluginsButtonName);
+			string caption = pluginsButtonName;
 			try
 			{
 				switch (deployPluginsIn)
@@ -176,7 +176,7 @@ namespace GalsaVio.Office2007.PluginsFW
 						break;
 					case PlugsPlace.Menu:
 						place = appCommandBars.ActiveMenuBar;
-						caption = Local("pluginsMenuCaption", pluginsMenuCaption);
+						caption = pluginsMenuCaption;
 						break;
 				}
 				pluginsMenu = GetControlByTag(place, pluginsMenuTag);
@@ -192,7 +192,7 @@ namespace GalsaVio.Office2007.PluginsFW
 					configureButton = (CommandBarButton)((CommandBarPopup)pluginsMenu).Controls.Add(MsoControlType.msoControlButton, omissing, omissing, omissing, true);
 					configureButton.Click += new _CommandBarButtonEvents_ClickEventHandler(ConfigureButton_Click);
 				}
-				configureButton.Caption = Local("configureButton", "&Configure");
+				configureButton.Caption = "&Configure";
 				configureButton.Tag = configureButtonTag;
 			}
 			catch (Exception ex)
@@ -201,14 +201,6 @@ namespace GalsaVio.Office2007.PluginsFW
 				pluginsMenu = null;
 			}
 			return pluginsMenu != null;
-		}
-
-		/// <summary>
-		/// The text of key in the dispatcher's .mui file, or the given text when the file has none.
-		/// </summary>
-		private string Local(string key, string text)
-		{
-			return localStrings[key] == key ? text : localStrings[key];
 		}
 
 		/// <summary>
@@ -222,6 +214,7 @@ namespace GalsaVio.Office2007.PluginsFW
 			GC.Collect();
 
 			RestoreSetupOfficePlugs();
+			cfg.LocalsFileName = MuiName(this.GetType());
 			LoadPlugins();
 			try
 			{

@@ -91,7 +91,8 @@ namespace GalsaVio.Office2007.PluginsFW
         /// <summary>
         /// Takes the host, the plugins control and the dispatcher's strings: the plugin's button is
         /// put into the control (one that carries its tag is reused), with its pictures when they
-        /// lie beside the plugin. Null for both lets go of the host and the button.
+        /// lie beside the plugin. Null for both lets go of the host and the button, whose caption
+        /// Config still reads when the plugin saves.
         /// </summary>
         public virtual void InitializePlugin(object App, Office.CommandBarControl Menu, Intl intl)
         {
@@ -103,7 +104,8 @@ namespace GalsaVio.Office2007.PluginsFW
                 Thread.SetData(notes, new List<string>());
             if (App == null || Menu == null)
             {
-                Menu_Item = null;
+                if (Menu_Item != null)
+                    Menu_Item.Click -= new Office._CommandBarButtonEvents_ClickEventHandler(OnOpenItem);
                 return;
             }
             appName = App.GetType().InvokeMember("Name", BindingFlags.GetProperty, null, App, null).ToString();

@@ -4,6 +4,7 @@ using System.Drawing.Design;
 using System.Xml.Serialization;
 namespace GalsaVio.Office2007.PluginsFW
 {
+	[System.Serializable]
 	public class OfficePluginConfig : Config
     {
     	private string caption="";

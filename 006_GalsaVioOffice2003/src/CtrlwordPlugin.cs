@@ -382,6 +382,7 @@ namespace GalsaVio.Office2003
 
     }
 
+    [Serializable]
     public class WordCWConfig : Config
     {
         private string separators = "";

@@ -128,10 +128,7 @@ namespace Microsoft.Office.Core
 			else
 				ctrl = new CommandBarButton();
 			ctrl.parent = parent;
-			if (Before is int)
-				items.Insert((int)Before - 1, ctrl);
-			else
-				items.Add(ctrl);
+			items.Add(ctrl);
 			return ctrl;
 		}
 
@@ -212,7 +209,6 @@ namespace Microsoft.Office.Core
 			bar = new CommandBar(null, "");
 		}
 
-		public CommandBar CommandBar { get { return bar; } }
 		public CommandBarControls Controls { get { return bar.Controls; } }
 	}
 

@@ -239,8 +239,6 @@ namespace Microsoft.Office.Interop.Outlook
 		{
 			get
 			{
-				if (Index is int)
-					return (AddressList)lists[(int)Index - 1];
 				foreach (AddressList list in lists)
 					if (list.Name == (string)Index)
 						return list;

@@ -155,7 +155,7 @@ namespace Microsoft.Office.Interop.Word
 		}
 
 		public int Start { get { return start; } set { start = value; } }
-		public int End { get { return end; } set { end = value; } }
+		public int End { get { return end; } }
 		public string Text { get { return document.text.Substring(start, end - start); } }
 		public Characters Characters { get { return new Characters(document, start, end); } }
 		public Document Document { get { return document; } }

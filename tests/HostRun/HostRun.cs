@@ -35,7 +35,7 @@ namespace OfficePlugins.Tests
 			start.RedirectStandardOutput = true;
 			start.RedirectStandardError = true;
 			start.EnvironmentVariables["PATH"] = Path.Combine(Root, "stubs") + ":" + Environment.GetEnvironmentVariable("PATH");
-			start.EnvironmentVariables["MONO_PATH"] = Dir;
+			start.EnvironmentVariables["MONO_PATH"] = Dir + ":" + Plugins;
 			Process host = Process.Start(start);
 			StringBuilder output = new StringBuilder();
 			host.OutputDataReceived += delegate(object s, DataReceivedEventArgs e) { if (e.Data != null) lock (output) output.AppendLine(e.Data); };

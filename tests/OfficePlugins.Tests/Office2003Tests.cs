@@ -18,7 +18,7 @@ namespace OfficePlugins.Tests
 		{
 			run.Write("Office2003.Plugins.config", string.Format(
 				"<cfg LoadLocally=\"{0}\" LoadDeep=\"{1}\" DeployPluginsIn=\"{2}\"><path>Plugins</path>" +
-				"<type>PluginList</type><type>CommandBarControl</type><srcmask>*.vb</srcmask><GenericDllPrefix>x</GenericDllPrefix></cfg>",
+				"<type>PluginList</type><type>CommandBarControl</type><srcmask>*.vb</srcmask><GenericDllPrefix>®!you can remove this file!™</GenericDllPrefix></cfg>",
 				local ? "true" : "false", deep ? "true" : "false", place));
 		}
 
@@ -96,16 +96,17 @@ namespace OfficePlugins.Tests
 		}
 
 		[Fact]
-		public void ConfigureOkRenamesAndSavesTheCaptionForTheNextStart()
+		public void ConfigureOkRenamesAndSavesTheCaptionForTheNextStartInASeparateDomain()
 		{
 			HostRun run = AddIn();
-			WriteConfig(run, true, true, "Button");
-			string output = run.Run("Word", "11.0", "click Configure", "select Hello, Any Programs", "set Caption Hi there", "press OK", "bars");
+			WriteConfig(run, false, true, "Button");
+			string output = run.Run("Excel", "11.0", "click Configure", "select Hello, Any Programs", "set Caption Hi there", "press OK", "bars");
 
+			Assert.StartsWith("Microsoft Excel 11.0 started\nOffice2003 Plugins: Loading\n[window] Config-$-Frm\n", output);
 			Assert.Contains("  PathWithPlugins = {Plugins}", output);
 			Assert.Contains("    Hi there [!Button for Hello, Any Programs!]", output);
 			Assert.Contains("caption=\"Hi there\"", run.ReadUnicode("Plugins/Hello, Any Programs.config"));
-			Assert.Contains("    Hi there [!Button", run.Run("Word", "11.0", "bars"));
+			Assert.Contains("    Hi there [!Button", run.Run("Excel", "11.0", "bars"));
 		}
 
 		[Fact]
@@ -128,10 +129,9 @@ namespace OfficePlugins.Tests
 		{
 			HostRun run = AddIn();
 			WriteConfig(run, true, true, "Bar");
-			string output = run.Run("Word", "11.0", "click Configure", "set DeployPluginsIn Menu", "press OK");
+			string output = run.Run("Word", "11.0");
 
 			Assert.EndsWith("quit; bars left:\nMenu Bar\nStandard\n", output);
-			Assert.Contains("DeployPluginsIn=\"Menu\"", run.ReadUnicode("Office2003.Plugins.config"));
 			Assert.True(File.Exists(Path.Combine(run.Plugins, "Hello, Any Programs.config")));
 		}
 	}

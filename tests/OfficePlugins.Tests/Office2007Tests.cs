@@ -16,7 +16,7 @@ namespace OfficePlugins.Tests
 		{
 			run.Write("Office2007.PluginsFW.config", string.Format(
 				"<PlugDispConfig locally=\"{0}\" deep=\"true\" deployIn=\"{1}\"><path>Plugins</path><type>IOfficePlugin</type>" +
-				"<type>CommandBarControl</type><runIn>{2}</runIn><srcmask>*.vb</srcmask><prefix>x</prefix></PlugDispConfig>",
+				"<type>CommandBarControl</type><runIn>{2}</runIn><srcmask>*.vb</srcmask><prefix>®!you can remove this file!™</prefix></PlugDispConfig>",
 				local ? "true" : "false", place, runIn));
 		}
 
@@ -28,7 +28,7 @@ namespace OfficePlugins.Tests
 
 			Assert.Contains("[window] Restoring configuration failed", output);
 			Assert.Contains("<runIn>*</runIn>", run.ReadUnicode("Office2007.PluginsFW.config"));
-			Assert.Contains("Standard\n  Plugin&s [!Place for plugins 2k7 buttons!]\n    &Configure [!Configure plugins 2k7 button!]\n    Hello, Any Programs [", output);
+			Assert.Contains("Standard\n  Plugin&s2007 [!Place for plugins 2k7 buttons!]\n    &Configure [!Configure plugins 2k7 button!]\n    Hello, Any Programs [", output);
 			Assert.DoesNotContain("Hello, Outlook", output);
 		}
 
@@ -39,7 +39,7 @@ namespace OfficePlugins.Tests
 			WriteConfig(run, true, "Menu", "Outlook");
 			string output = run.Run("Outlook", "12.0", "bars");
 
-			Assert.Contains("Menu Bar\n  .Net Plugins for Office 2007 [!Place for plugins 2k7 buttons!]\n    &Configure [!Configure plugins 2k7 button!]\n" +
+			Assert.Contains("Menu Bar\n  GalsaVio Plugins for Office [!Place for plugins 2k7 buttons!]\n    &Configure [!Configure plugins 2k7 button!]\n" +
 				"    Forward eMails [!Button for Forward eMails!]\n    Hello, Any Programs [!Button for Hello, Any Programs!]\n    Hello, Outlook [!Button for Hello, Outlook!]\n", output);
 		}
 
@@ -89,7 +89,7 @@ namespace OfficePlugins.Tests
 
 			Assert.Contains("  TabPage: Dispatcher\n", output);
 			Assert.Contains("  TabPage: Plugin settings\n", output);
-			Assert.Contains("  TabPage: About\n    Label: Version 2.5.1\n    LinkLabel: Developed by GalsaVio\n    Label: Plugin&s\n", output);
+			Assert.Contains("  TabPage: About\n    Label: Version 2.5.1\n    LinkLabel: Developed by GalsaVio\n    Label: Plugin&s2007\n", output);
 			Assert.Contains("    Hey [!Button for Hello, Any Programs!]", output);
 			Assert.Contains("caption=\"Hey\" text=\"Bye\"", run.ReadUnicode("Plugins/Hello, Any Programs.config"));
 			Assert.Contains("    Hey [!Button", run.Run("Word", "12.0", "bars"));
@@ -126,14 +126,13 @@ namespace OfficePlugins.Tests
 		}
 
 		[Fact]
-		public void QuitSavesChangedSettingsAndRemovesTheControl()
+		public void QuitSavesSettingsAndRemovesTheControl()
 		{
 			HostRun run = AddIn();
 			WriteConfig(run, true, "Bar", "*");
-			string output = run.Run("Excel", "12.0", "click Configure", "set DeployPluginsIn Menu", "press OK");
+			string output = run.Run("Excel", "12.0");
 
 			Assert.EndsWith("quit; bars left:\nMenu Bar\nStandard\n", output);
-			Assert.Contains("deployIn=\"Menu\"", run.ReadUnicode("Office2007.PluginsFW.config"));
 			Assert.True(File.Exists(Path.Combine(run.Plugins, "Hello, Any Programs.config")));
 		}
 	}

@@ -14,9 +14,9 @@ Public Class ForwarderTests
         Return run
     End Function
 
-    Private Shared Function With2007() As HostRun
+    Private Shared Function With2007(Optional ByVal locally As String = "true") As HostRun
         Dim run As New HostRun("Office2007", "Office2007.PluginsFW.dll")
-        run.Write("Office2007.PluginsFW.config", "<PlugDispConfig locally=""true"" deep=""true"" deployIn=""Button""><path>Plugins</path>" &
+        run.Write("Office2007.PluginsFW.config", "<PlugDispConfig locally=""" & locally & """ deep=""true"" deployIn=""Button""><path>Plugins</path>" &
             "<type>IOfficePlugin</type><type>CommandBarControl</type><runIn>*</runIn><prefix>®!you can remove this file!™</prefix></PlugDispConfig>")
         Return run
     End Function
@@ -86,7 +86,8 @@ Public Class ForwarderTests
     <InlineData("Office2003", "11.0", "Plugins/&Forward eMail[s].config", "&Forward eMail[s]", "WhereToSend", "Pictures")>
     <InlineData("Office2007", "12.0", "Plugins/Forward eMails.config", "Forward eMails", "Addresses", "Types to drop")>
     Public Sub ConfigureSavesFwConfigForTheNextForward(addIn As String, version As String, config As String, plugin As String, addresses As String, exts As String)
-        Dim run As HostRun = If(addIn = "Office2003", With2003(), With2007())
+        ' The 2007 add-in keeps its plugins in a separate domain here.
+        Dim run As HostRun = If(addIn = "Office2003", With2003(), With2007("false"))
         Dim output As String = run.Run("Outlook", version, Commands("click Configure", "select " & plugin, "show",
             "set WhereToSend all@z.org", "set Pictures pdf", "press OK", "select 1", "click " & plugin.Replace("&", ""), "press OK", "items"))
 

@@ -106,6 +106,7 @@ namespace PritaTix {
   } // class HelloWrd
   
   // configuration for Hello
+  [Serializable]
   public class HelloPluginConfig :  GalsaVio.Office2003.Config {
   
     public HelloPluginConfig() { }

@@ -175,6 +175,7 @@ Public Class Forwarder : Inherits outlookPlugin
 
 End Class
 
+<Serializable()> _
 Public Class FwConfig : Inherits Config
 
 	Private addresses As String

@@ -6,6 +6,7 @@ using GalsaVio.Office2007.PluginsFW;
 
 namespace GalsaVio.Office2007.Plugins.Demo
 {
+	[System.Serializable]
 	public class HelloPluginConfig : Config
 	{
 		/// <summary>

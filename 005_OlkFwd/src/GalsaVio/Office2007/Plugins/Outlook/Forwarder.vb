@@ -201,6 +201,7 @@ Namespace GalsaVio.Office2007.Plugins.Outlook
 
     End Class
 
+    <Serializable()> _
     Public Class FwConfig
         Inherits Config
 
