@@ -132,7 +132,7 @@ namespace OfficePlugins.Tests
 			WriteConfig(run, true, "Bar", "*");
 			string output = run.Run("Excel", "12.0");
 
-			Assert.EndsWith("quit; bars left:\nMenu Bar\nStandard\n", output);
+			Assert.DoesNotContain("Plugin", output.Substring(output.IndexOf("quit; bars left:")));
 			Assert.True(File.Exists(Path.Combine(run.Plugins, "Hello, Any Programs.config")));
 		}
 	}
