@@ -69,6 +69,7 @@ namespace OfficeStandIn
 			Console.WriteLine("{0} {1} started", app.GetType().InvokeMember("Name", BindingFlags.GetProperty, null, app, null), version);
 			addIn.OnConnection(app, ext_ConnectMode.ext_cm_Startup, null, ref custom);
 			addIn.OnStartupComplete(ref custom);
+			ReachPluginDomains();
 			ready.Set();
 			Application.Run();
 		}
@@ -118,7 +119,8 @@ namespace OfficeStandIn
 
 		/// <summary>
 		/// Puts a hand into each domain that the add-in holds for its plugins (in a field of an object
-		/// it holds), so that the windows opened there are printed and take commands too.
+		/// it holds), so that the windows opened there are printed and take commands too. It runs on
+		/// the UI thread before the host waits for a command, as a Reload changes the domain.
 		/// </summary>
 		private void ReachPluginDomains()
 		{
@@ -182,7 +184,11 @@ namespace OfficeStandIn
 				handedBack = false;
 			}
 			if (!handedBack)
+			{
+				if (addIn != null)
+					ReachPluginDomains();
 				ready.Set();
+			}
 			handedBack = false;
 		}
 
@@ -237,7 +243,6 @@ namespace OfficeStandIn
 
 		private void Click(string caption)
 		{
-			ReachPluginDomains();
 			// The front window first: the context menu (closed by the click), the opened item, the main window.
 			ArrayList bars = new ArrayList();
 			if (popup != null)
