@@ -99,6 +99,7 @@ namespace OfficeStandIn
 			invoker.BeginInvoke(new Command(Execute), new object[] { line });
 		}
 
+		/// <summary>Whether a window of this hand's domain is open (as the last look at its windows found).</summary>
 		public bool ShowsWindow
 		{
 			get { return seen.Count > 0; }
