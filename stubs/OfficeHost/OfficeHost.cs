@@ -135,7 +135,7 @@ namespace OfficeStandIn
 						AppDomain domain = field.GetValue(holder) as AppDomain;
 						if (domain == null || domain == AppDomain.CurrentDomain)
 							continue;
-						OfficeHost hand = (OfficeHost)hands[domain];
+						OfficeHost hand = (OfficeHost)(found[domain] ?? hands[domain]);
 						if (hand == null)
 						{
 							hand = (OfficeHost)domain.CreateInstanceFromAndUnwrap(typeof(OfficeHost).Assembly.Location, typeof(OfficeHost).FullName);
