@@ -53,6 +53,10 @@ namespace OfficePlugins.Tests
 			HostRun run = AddIn();
 			WriteConfig(run, true, true, "Button");
 			Assert.Contains("Sample Hello plugin: We are in Microsoft Excel", run.Run("Excel", "11.0", "click Hello, Any Programs"));
+
+			// Empty caption and text in the saved settings count as unset.
+			run.Write("Plugins/Hello, Any Programs.config", "<HelloPluginConfig caption=\"\" text=\"\" />");
+			Assert.Contains("Sample Hello plugin: We are in Microsoft Excel", run.Run("Excel", "11.0", "click Hello, Any Programs"));
 		}
 
 		[Fact]

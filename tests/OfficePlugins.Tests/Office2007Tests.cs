@@ -62,6 +62,10 @@ namespace OfficePlugins.Tests
 			HostRun run = AddIn();
 			WriteConfig(run, true, "Button", "*");
 			Assert.Contains("Hello, Any Programs: Hello! We are in Microsoft Excel", run.Run("Excel", "12.0", "click Hello, Any Programs"));
+
+			// An empty caption in the saved settings counts as unset.
+			run.Write("Plugins/Hello, Any Programs.config", "<HelloPluginConfig caption=\"\" text=\"\" />");
+			Assert.Contains("Hello, Any Programs: Hello! We are in Microsoft Excel", run.Run("Excel", "12.0", "click Hello, Any Programs"));
 		}
 
 		[Fact]

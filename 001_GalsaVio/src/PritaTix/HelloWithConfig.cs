@@ -60,9 +60,16 @@ namespace PritaTix {
         }
         else {
           // A config read back from file replaces the in-code defaults, so the balloon text and
-          // menu caption follow the saved values rather than the field initialisers.
-          Text = cfg.Text;
-          Menu_Item.Caption = cfg.Caption;
+          // menu caption follow the saved values rather than the field initialisers; empty
+          // values count as unset and are filled from the current ones, as in Config's setter.
+          if ((cfg.Text != null) & (cfg.Text != ""))
+            Text = cfg.Text;
+          else
+            cfg.Text = Text;
+          if ((cfg.Caption != null) & (cfg.Caption != ""))
+            Menu_Item.Caption = cfg.Caption;
+          else
+            cfg.Caption = Menu_Item.Caption;
         }
       }
       catch (Exception e){  // fail second time reading

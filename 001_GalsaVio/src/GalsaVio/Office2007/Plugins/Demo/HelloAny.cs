@@ -58,9 +58,12 @@ namespace GalsaVio.Office2007.Plugins.Demo
 				{
 					// An empty locals file name is filled from MuiFileName.
 					if (String.IsNullOrEmpty(cfg.LocalsFileName)) cfg.LocalsFileName = MuiFileName;
-					//Устанавливаем наши значения из cfg
-					Text = cfg.Text;
-					(Menu_Item as Microsoft.Office.Core._CommandBarButton).Caption = cfg.Caption;
+					//Устанавливаем наши значения из cfg; empty values count as unset and are filled
+					// from the current text and caption, as the Config setter does.
+					if (!String.IsNullOrEmpty(cfg.Text)) Text = cfg.Text;
+					else cfg.Text = Text;
+					if (!String.IsNullOrEmpty(cfg.Caption)) (Menu_Item as Microsoft.Office.Core._CommandBarButton).Caption = cfg.Caption;
+					else cfg.Caption = (Menu_Item as Microsoft.Office.Core._CommandBarButton).Caption;
 				}
 			}
 			catch (Exception ex)
