@@ -323,10 +323,7 @@ namespace GalsaVio.Office2007.PluginsFW
 
 			assemblyDirectory = new FileInfo(this.GetType().Module.FullyQualifiedName).DirectoryName;
 #if !(useApplicationConfig)
-			string bpath = AppDomain.CurrentDomain.SetupInformation.PrivateBinPath;
-			if (!string.IsNullOrEmpty(bpath)) bpath += ";";
-
-			AppDomain.CurrentDomain.SetupInformation.PrivateBinPath = bpath + assemblyDirectory;
+			AppDomain.CurrentDomain.AppendPrivatePath(assemblyDirectory);
 #endif
 
 			pluginAssemblyDirectory = Path.Combine(new FileInfo(this.GetType().Module.FullyQualifiedName).DirectoryName, pluginSubdir);
@@ -692,6 +689,7 @@ namespace GalsaVio.Office2007.PluginsFW
 			{
 				MessageBox.Show(ex.Message + "\n" + ex.StackTrace, "Error");
 			}
+			if (cform != null) cform.Dispose();
 			cform = null;
 		}
 	}

@@ -134,10 +134,10 @@ namespace GalsaVio.Office2007.PluginsFW
 		}
 
 		/// <summary>
-		/// Same as LoadUserAssemblies; an instance method, so calling it through the remote
+		/// Same as LoadUserAssemblies; a public instance method, so calling it through the remote
 		/// Loader's proxy runs the scan inside the loader's domain.
 		/// </summary>
-		private List<IOfficePlugin> LoadUserAssembliesRemotely(string[] pluginAssemblyDirectory,
+		public List<IOfficePlugin> LoadUserAssembliesRemotely(string[] pluginAssemblyDirectory,
 																	  string[] BaseModules,
 																	  AppDomain ToDomain,
 																	  bool DeepLoad,
@@ -280,7 +280,7 @@ namespace GalsaVio.Office2007.PluginsFW
 			bool gotErrors = false;
 			try {
 				results = compiler.CompileAssemblyFromFile(options, filename);
-				gotErrors = (results.Errors.Count!=0) || results.Errors.HasErrors;
+				gotErrors = results.Errors.HasErrors;
 				// Touching CompiledAssembly forces the load inside the try, so a broken output is
 				// reported as a compile failure instead of being thrown later.
 				int zz = results.CompiledAssembly.GetTypes().Length;
@@ -325,10 +325,11 @@ namespace GalsaVio.Office2007.PluginsFW
 				results.TempFiles.KeepFiles = false;
 				assemblyReferenced = results.CompiledAssembly;
 				// fi still points to the output DLL, so the file is removed after the assembly has
-				// been loaded from it.
+				// been loaded from it; a file the load keeps locked stays.
 				FileInfo fi1 = new FileInfo(fi.FullName);
 				if (fi1.Exists)
-					fi1.Delete();
+					try { fi1.Delete(); }
+					catch (IOException) { }
 				return assemblyReferenced;
 			}
 		}
@@ -355,7 +356,7 @@ namespace GalsaVio.Office2007.PluginsFW
 			try
 			{
 				results = compiler.CompileAssemblyFromFile(options, filename);
-				gotErrors = (results.Errors.Count!=0) || results.Errors.HasErrors;
+				gotErrors = results.Errors.HasErrors;
 			}
 			catch
 			{
@@ -364,17 +365,16 @@ namespace GalsaVio.Office2007.PluginsFW
 			if (gotErrors)
 			{
 				if (results != null) results.TempFiles.KeepFiles = false;
-				// This reaches the else branch only if the compiler threw before producing
-				// results, and then results is null there.
-				if (results != null && (results.Errors.Count > 0 || results.Errors.HasErrors))
+				// A compiler that threw before producing results is logged as a failure too.
+				if (results == null || results.Errors.Count > 0 || results.Errors.HasErrors)
 				{
 					string log = filename + ".log";
 					StreamWriter sw = new StreamWriter(log, true, Encoding.Unicode);
 					sw.WriteLine("Compiled at {0}", DateTime.Now);
-					for (int out_i = 0; out_i < results.Output.Count; out_i++)
+					for (int out_i = 0; results != null && out_i < results.Output.Count; out_i++)
 						sw.WriteLine(results.Output[out_i]);
 					sw.WriteLine("Errors:");
-					for (int err_i = 0; err_i < results.Errors.Count; err_i++)
+					for (int err_i = 0; results != null && err_i < results.Errors.Count; err_i++)
 						sw.WriteLine(results.Errors[err_i]);
 					sw.WriteLine(new string('-', 33));
 					sw.WriteLine();
@@ -614,7 +614,7 @@ namespace GalsaVio.Office2007.PluginsFW
 					// The name of the plugin-contract assembly is set only after the domain
 					// exists. It is loaded into that domain just before the remote scan.
 					RemoteModuleName = typeof(OfficePlugin).Assembly.FullName;
-					appDomain.SetupInformation.CachePath =  ShadowCopyPathName;
+					appDomain.SetCachePath(ShadowCopyPathName);
 					appDomain.Load(RemoteLoaderName);
 					BindingFlags ctorFlags = BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.CreateInstance;
 					// The Loader constructor is private, so NonPublic binding is needed for
@@ -629,6 +629,8 @@ namespace GalsaVio.Office2007.PluginsFW
 				}
 				catch (Exception)
 				{
+					// Loading falls back to this domain, so the new one is not needed.
+					Unload(appDomain);
 				}
 			}
 			// load in current domain
@@ -636,13 +638,11 @@ namespace GalsaVio.Office2007.PluginsFW
 			// These SetData keys change how the current domain probes and shadow-copies. This
 			// block runs even when a remote domain is used.
 			curAppDomain.SetData("APPBASE", "file://" + BasePath);
-			string priv = curAppDomain.SetupInformation.PrivateBinPath ;
-			if (!string.IsNullOrEmpty(priv)) priv += ";";
-			curAppDomain.SetupInformation.PrivateBinPath = priv + ".\\;..\\";
+			curAppDomain.AppendPrivatePath(".\\");
+			curAppDomain.AppendPrivatePath("..\\");
 			for (int i = 0; i < pluginPath.Length; i++)
 			{
-				AppDomainSetup domInfo = curAppDomain.SetupInformation;
-				domInfo.PrivateBinPath = domInfo.PrivateBinPath + ";" + pluginPath[i];
+				curAppDomain.AppendPrivatePath(pluginPath[i]);
 			}
             curAppDomain.SetData("APP_NAME", AppNameStr + "_local");
 			curAppDomain.SetData("DYNAMIC_BASE", ShadowCopyPathName);
@@ -650,7 +650,7 @@ namespace GalsaVio.Office2007.PluginsFW
 			curAppDomain.SetData("SHADOW_COPY_DIRS", shadowDirs);
 			// pluginPath must hold at least one entry, or indexing [0] throws here.
 			curAppDomain.SetData("BINPATH_PROBE_ONLY", pluginPath[0]);
-			curAppDomain.SetupInformation.ShadowCopyFiles = "true";
+			curAppDomain.SetShadowCopyFiles();
 			if (loader == null)
 			{
 				try
@@ -686,9 +686,8 @@ namespace GalsaVio.Office2007.PluginsFW
 				}
 				catch
 				{
-					// On failure the DL gets a null domain, so the remote domain created above is
-					// not handed back for unloading.
-					return new DL(new List<IOfficePlugin>(), null, null);
+					// On failure the remote domain created above is still handed back for unloading.
+					return new DL(new List<IOfficePlugin>(), null, appDomain);
 				}
 			}
 		}

@@ -365,13 +365,14 @@ namespace GalsaVio.Office2007.PluginsFW
 
         /// <summary>
         /// Uses the host's Office Assistant by late binding when it exists, otherwise a MessageBox.
-        /// The assistant's visibility is restored afterwards. The result is always -1 cast to the
-        /// enum, so the pressed button is never reported.
+        /// The assistant's visibility is restored afterwards. The result is the button pressed, or
+        /// -1 (OK) when the assistant failed.
         /// </summary>
         public Office.MsoBalloonButtonType ShowMsg(string text, string caption, Office.MsoButtonSetType buttons, Office.MsoIconType icon)
         {
             Microsoft.Office.Core.Assistant MyOfficeAssistant = null;
             bool asV = false;
+            MsoBalloonButtonType result = (MsoBalloonButtonType)(-1);
 
             try { MyOfficeAssistant = (Microsoft.Office.Core.Assistant)oApp.GetType().InvokeMember("Assistant", BindingFlags.GetProperty, null, oApp, null); }
             catch
@@ -379,11 +380,11 @@ namespace GalsaVio.Office2007.PluginsFW
 
             if (MyOfficeAssistant == null)
             {
-                MessageBox.Show(text, caption,
+                result = forms2msoResult(MessageBox.Show(text, caption,
                     mso2formsButtons(buttons),
                     mso2formsIcon(icon),
                     MessageBoxDefaultButton.Button1
-                    );
+                    ));
             }
             else
             {
@@ -401,15 +402,15 @@ namespace GalsaVio.Office2007.PluginsFW
                         NewBaloon.Button = buttons;
                         NewBaloon.Icon = icon;
                         NewBaloon.Mode = MsoModeType.msoModeModal;
-                        NewBaloon.Show();
+                        result = NewBaloon.Show();
                     }
                     else
                     {
-                        MessageBox.Show(text, caption,
+                        result = forms2msoResult(MessageBox.Show(text, caption,
                             mso2formsButtons(buttons),
                             mso2formsIcon(icon),
                             MessageBoxDefaultButton.Button1
-                            );
+                            ));
                     }
                     // Runs only if no exception was thrown earlier in the block. An exception is
                     // shown as text instead.
@@ -421,7 +422,24 @@ namespace GalsaVio.Office2007.PluginsFW
                 }
             }
 
-            return (MsoBalloonButtonType)(-1);
+            return result;
+        }
+
+        /// <summary>
+        /// The balloon button of the message box button pressed.
+        /// </summary>
+        private MsoBalloonButtonType forms2msoResult(DialogResult dr)
+        {
+            switch (dr)
+            {
+                case DialogResult.Cancel: return MsoBalloonButtonType.msoBalloonButtonCancel;
+                case DialogResult.Yes: return MsoBalloonButtonType.msoBalloonButtonYes;
+                case DialogResult.No: return MsoBalloonButtonType.msoBalloonButtonNo;
+                case DialogResult.Abort: return MsoBalloonButtonType.msoBalloonButtonAbort;
+                case DialogResult.Retry: return MsoBalloonButtonType.msoBalloonButtonRetry;
+                case DialogResult.Ignore: return MsoBalloonButtonType.msoBalloonButtonIgnore;
+                default: return MsoBalloonButtonType.msoBalloonButtonOK;
+            }
         }
 
         /// <summary>

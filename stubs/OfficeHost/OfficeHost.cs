@@ -27,6 +27,9 @@ namespace OfficeStandIn
 		private CommandBar contextMenu;
 		/// <summary>Word's popup while it waits for the user's choice.</summary>
 		private CommandBar popup;
+		/// <summary>A balloon while it waits for the user's button, and the button pressed.</summary>
+		private Balloon balloon;
+		private MsoBalloonButtonType pressed;
 		/// <summary>Set when the host waits for the next command: the last one is done, or it opened a window.</summary>
 		private AutoResetEvent ready = new AutoResetEvent(false);
 		/// <summary>The command closed a window or popup: the code that opened it goes on and tells when it is done.</summary>
@@ -60,6 +63,7 @@ namespace OfficeStandIn
 					addIn = (IDTExtensibility2)Activator.CreateInstance(type);
 
 			CommandBar.ShowPopupToUser = ShowPopup;
+			Balloon.AskUser = AskUser;
 			Watch(ready);
 			Thread reader = new Thread(new ThreadStart(ReadCommands));
 			reader.IsBackground = true;
@@ -368,6 +372,14 @@ namespace OfficeStandIn
 
 		private void Press(string text)
 		{
+			if (balloon != null)
+			{
+				pressed = (MsoBalloonButtonType)Enum.Parse(typeof(MsoBalloonButtonType), "msoBalloonButton" + text, true);
+				Console.WriteLine("[balloon] {0} pressed", text);
+				handedBack = true;
+				balloon = null;
+				return;
+			}
 			Form form = null;
 			try
 			{
@@ -410,6 +422,20 @@ namespace OfficeStandIn
 				Application.DoEvents();
 				Thread.Sleep(10);
 			}
+		}
+
+		/// <summary>Shows a balloon's buttons and waits, taking commands, until the user presses one.</summary>
+		private MsoBalloonButtonType AskUser(Balloon shown)
+		{
+			balloon = shown;
+			Console.WriteLine("[balloon] " + shown.Button);
+			ready.Set();
+			while (balloon != null)
+			{
+				Application.DoEvents();
+				Thread.Sleep(10);
+			}
+			return pressed;
 		}
 
 		private Microsoft.Office.Interop.Word.Application Word

@@ -7,7 +7,7 @@ namespace Microsoft.Office.Core
 {
 	public enum MsoControlType { msoControlButton = 1, msoControlPopup = 10 }
 	public enum MsoBarPosition { msoBarTop = 1, msoBarPopup = 5, msoBarMenuBar = 6 }
-	public enum MsoBalloonButtonType { msoBalloonButtonOK = -1 }
+	public enum MsoBalloonButtonType { msoBalloonButtonOK = -1, msoBalloonButtonCancel = -2, msoBalloonButtonYes = -3, msoBalloonButtonNo = -4, msoBalloonButtonRetry = -7, msoBalloonButtonAbort = -8, msoBalloonButtonIgnore = -9 }
 	public enum MsoButtonSetType { msoButtonSetNone = 0, msoButtonSetOK = 1, msoButtonSetCancel = 2, msoButtonSetOkCancel = 3, msoButtonSetYesNo = 4, msoButtonSetYesNoCancel = 5, msoButtonSetBackClose = 6, msoButtonSetNextClose = 7, msoButtonSetBackNextClose = 8, msoButtonSetRetryCancel = 9, msoButtonSetAbortRetryIgnore = 10, msoButtonSetSearchClose = 11, msoButtonSetBackNextSnooze = 12, msoButtonSetTipsOptionsClose = 13, msoButtonSetYesAllNoCancel = 14 }
 	public enum MsoIconType { msoIconNone = 0, msoIconAlert = 2, msoIconTip = 3, msoIconAlertInfo = 4, msoIconAlertWarning = 5, msoIconAlertQuery = 6, msoIconAlertCritical = 7 }
 	public enum MsoModeType { msoModeModal = 0, msoModeAutoDown = 1, msoModeModeless = 2 }
@@ -227,10 +227,16 @@ namespace Microsoft.Office.Core
 		public MsoIconType Icon;
 		public MsoModeType Mode;
 
+		/// <summary>Set by the host program: waits for its user to press one of a balloon's buttons and returns it.</summary>
+		public static Func<Balloon, MsoBalloonButtonType> AskUser;
+
+		/// <summary>A modal balloon with more than an OK button waits for the user's choice.</summary>
 		public MsoBalloonButtonType Show()
 		{
 			Console.WriteLine("{0}: {1}", Heading, Text);
-			return MsoBalloonButtonType.msoBalloonButtonOK;
+			if (Mode != MsoModeType.msoModeModal || Button <= MsoButtonSetType.msoButtonSetOK || AskUser == null)
+				return MsoBalloonButtonType.msoBalloonButtonOK;
+			return AskUser(this);
 		}
 
 		public void Close()

@@ -116,16 +116,22 @@ namespace OfficePlugins.Tests
 
 		private const string Vb7 = "Imports GalsaVio.Office2007.PluginsFW\n<PlugName(\"VB Seven\")> Public Class Vb7\n  Inherits OfficePlugin\n  Public Overrides Sub DoAction()\n    ShowMsg(\"VB in \" & appName, Name)\n  End Sub\nEnd Class\n";
 
+		/// <summary>A plugin that asks a yes/no question and tells the answer that ShowMsg gave it.</summary>
+		private const string Ask = "Imports GalsaVio.Office2007.PluginsFW\nImports Microsoft.Office.Core\n<PlugName(\"Ask\")> Public Class Ask\n  Inherits OfficePlugin\n" +
+			"  Public Overrides Sub DoAction()\n    ShowMsg(\"You pressed \" & ShowMsg(\"Sure?\", Name, MsoButtonSetType.msoButtonSetYesNo).ToString(), Name)\n  End Sub\nEnd Class\n";
+
 		[Fact]
 		public void VbSourcesFromDeepFoldersLoadInASeparateDomain()
 		{
 			HostRun run = AddIn();
 			WriteConfig(run, false, "Bar", "Excel");
 			run.Write("Plugins/deep/er/Vb7.vb", Vb7);
-			string output = run.Run("Excel", "12.0", "click VB Seven", "click Hello, Any Programs");
+			run.Write("Plugins/Ask.vb", Ask);
+			string output = run.Run("Excel", "12.0", "click VB Seven", "click Hello, Any Programs", "click Ask", "press No");
 
 			Assert.Contains("VB Seven: VB in Microsoft Excel", output);
 			Assert.Contains("Hello, Any Programs: Hello! We are in Microsoft Excel", output);
+			Assert.Contains("Ask: You pressed msoBalloonButtonNo", output);
 			Assert.DoesNotContain("[window]", output);
 		}
 
