@@ -261,7 +261,8 @@ Public Class FWform
         Next
 
         ' Column 0 is Address, the first column added to the table, so the selected row's address
-        ' is appended.
+        ' is appended; an empty list has no current row and adds nothing.
+        If AddressEntries.CurrentRowIndex < 0 Then Exit Sub
         DNspace.Add(AddressEntries.Item(AddressEntries.CurrentRowIndex, 0).ToString())
 
         ' ReDim with Count gives Count + 1 slots, so the last slot shows as an empty trailing

@@ -508,11 +508,13 @@ namespace OfficeStandIn
 			Console.WriteLine("{0}: {1} {2}", items.Count, item.Class, item.Subject);
 		}
 
-		/// <summary>Adds an entry to an address list: "address LIST ADDRESS NAME".</summary>
+		/// <summary>Adds an entry to an address list: "address LIST ADDRESS NAME", or only the list: "address LIST".</summary>
 		private void Address(string rest)
 		{
 			string[] parts = rest.Split(new char[] { ' ' }, 3);
-			Outlook.GetNamespace("MAPI").AddressLists.Get(parts[0]).AddressEntries.Add("SMTP", parts[2], parts[1]);
+			Microsoft.Office.Interop.Outlook.AddressList list = Outlook.GetNamespace("MAPI").AddressLists.Get(parts[0]);
+			if (parts.Length > 1)
+				list.AddressEntries.Add("SMTP", parts[2], parts[1]);
 		}
 
 		/// <summary>Prints the items with their flag and read state, then what was sent.</summary>

@@ -198,9 +198,33 @@ namespace Microsoft.Office.Interop.Outlook
 			return attachment;
 		}
 
+		/// <summary>Walks the attachments by position, as Outlook does: one deleted on the way moves the next into its place.</summary>
 		public IEnumerator GetEnumerator()
 		{
-			return new ArrayList(items).GetEnumerator();
+			return new Walker(items);
+		}
+
+		private class Walker : OfficeStandIn.RemoteObject, IEnumerator
+		{
+			private ArrayList items;
+			private int index = -1;
+
+			internal Walker(ArrayList items)
+			{
+				this.items = items;
+			}
+
+			public object Current { get { return items[index]; } }
+
+			public bool MoveNext()
+			{
+				return ++index < items.Count;
+			}
+
+			public void Reset()
+			{
+				index = -1;
+			}
 		}
 	}
 

@@ -5,7 +5,7 @@ Public Class ForwarderTests
 
     Private Shared ReadOnly Mails As String() = {
         "address Contacts ann@x.org Ann", "address Contacts bob@y.org Bob", "address Global all@z.org All",
-        "add mail First | hello | a.jpg b.pdf", "add mail Second | two", "add note A note"}
+        "add mail First | hello | a.jpg b.gif c.pdf", "add mail Second | two", "add note A note"}
 
     Private Shared Function With2003() As HostRun
         Dim run As New HostRun("Office2003", "Office2003.Plugins.dll")
@@ -37,7 +37,7 @@ Public Class ForwarderTests
         Assert.Contains("  List: Contacts (selected)" & vbLf & "  List: Global" & vbLf, output)
         Assert.Contains("Forwarding of 2 messages: Finished", output)
         Assert.Contains("1: olMail First [olGreenFlagIcon, read]" & vbLf & "2: olMail Second [olGreenFlagIcon, read]" & vbLf, output)
-        Assert.Contains("sent to bob@y.org;all@z.org: First [b.pdf]" & vbLf & "sent to bob@y.org;all@z.org: Second []" & vbLf, output)
+        Assert.Contains("sent to bob@y.org;all@z.org: First [c.pdf]" & vbLf & "sent to bob@y.org;all@z.org: Second []" & vbLf, output)
         Assert.Contains("<addresses>bob@y.org;all@z.org</addresses>", run.ReadUnicode("Plugins/&Forward eMail[s].config"))
 
         output = run.Run("Outlook", "11.0", Commands("select 2", "click Forward eMail[s]", "press OK", "items"))
@@ -67,7 +67,7 @@ Public Class ForwarderTests
         Assert.Contains("Nothing to do: Select the mails to forward first" & vbLf & "Nothing to do: Select the mails to forward first" & vbLf & "[window] Forward eMails" & vbLf, output)
         Assert.Contains("  CheckBox: Drop attachments" & vbLf & "  CheckBox: Mark as read" & vbLf, output)
         Assert.Contains("Forwarding finished: 2 mail(s) forwarded", output)
-        Assert.Contains("sent to ann@x.org: First [b.pdf]" & vbLf & "sent to ann@x.org: Second []" & vbLf, output)
+        Assert.Contains("sent to ann@x.org: First [c.pdf]" & vbLf & "sent to ann@x.org: Second []" & vbLf, output)
         Assert.Contains("<addresses>ann@x.org</addresses>", run.ReadUnicode("Plugins/Forward eMails.config"))
     End Sub
 
@@ -94,7 +94,7 @@ Public Class ForwarderTests
         Assert.Contains("    " & addresses & " = " & vbLf, output)
         Assert.Contains("    " & exts & " = gif,jpg,jpeg" & vbLf, output)
         Assert.Contains("<exts>pdf</exts>", run.ReadUnicode(config))
-        Assert.Contains("sent to all@z.org: First [a.jpg]", output)
+        Assert.Contains("sent to all@z.org: First [a.jpg b.gif]", output)
     End Sub
 
 End Class

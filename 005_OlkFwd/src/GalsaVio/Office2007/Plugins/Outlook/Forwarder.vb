@@ -98,6 +98,7 @@ Namespace GalsaVio.Office2007.Plugins.Outlook
                 MessageBox.Show(ex.ToString, Name)
             End Try
 
+            If param IsNot Nothing Then param.Dispose()
             param = Nothing
         End Sub
 
@@ -184,7 +185,9 @@ Namespace GalsaVio.Office2007.Plugins.Outlook
         End Property
 
         Public Sub RemoveAttachedPictures(ByVal msg As Ol.MailItem)
-            For Each att As Ol.Attachment In msg.Attachments
+            ' Counts down, as Delete shifts the later attachments to lower positions.
+            For n As Integer = msg.Attachments.Count To 1 Step -1
+                Dim att As Ol.Attachment = msg.Attachments.Item(n)
                 For Each s As String In Pictures.Split(",".ToCharArray)
                     ' True when the name ends with "." plus the extension, case-sensitive and with
                     ' no trimming. For "a.jpg" and "jpg", 5 - 4 = 1, which equals
