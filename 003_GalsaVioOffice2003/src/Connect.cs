@@ -165,8 +165,9 @@ namespace GalsaVio.Office2003
 			object missing = Missing.Value;
 		  
 			// The dispatcher's link to the host is cleared before the reference is dropped, so it
-			// cannot reach the application after unload.
-			PluginsDispatcher.App = null;
+			// cannot reach the application after unload; a failed startup left no dispatcher.
+			if (PluginsDispatcher != null)
+				PluginsDispatcher.App = null;
 			PluginsDispatcher = null;
 			PluginsButton = null;
 		}

@@ -376,8 +376,9 @@ namespace GalsaVio.Office2003
 			}
 			catch {}
 
-			IEnumerator myEnumerator = availablePlugins.GetEnumerator();
-			while (myEnumerator.MoveNext())
+			// With no plugins control the plugins were never loaded, so there is no list.
+			IEnumerator myEnumerator = availablePlugins == null ? null : availablePlugins.GetEnumerator();
+			while (myEnumerator != null && myEnumerator.MoveNext())
 			{
 				OfficePlugin iPlugin;
 				object po;
@@ -673,11 +674,9 @@ namespace GalsaVio.Office2003
 		private string CfgName(Type type)
 		{
 			// The config file sits next to the module with its extension replaced, e.g.
-			// C:\Add\Disp.dll gives C:\Add\Disp.config. Replace affects every occurrence of the
-			// extension text in the path.
+			// C:\Add\Disp.dll gives C:\Add\Disp.config; only the file's own extension changes.
 			string resultName = type.Module.FullyQualifiedName;
-			string exeFileName = resultName;
-			return resultName.Replace( new FileInfo(exeFileName).Extension, ".config");
+			return Path.ChangeExtension(resultName, ".config");
 		}
 
 		private void ConfigureButton_Click(Microsoft.Office.Core.CommandBarButton Ctrl, ref bool CancelDefault)
@@ -755,6 +754,7 @@ namespace GalsaVio.Office2003
 			{
 				MessageBox.Show(ex.Message + "\n"+ex.StackTrace, "Error");
 			}
+			if (frm != null) frm.Dispose();
 			frm = null;
 			GC.Collect();
 		} //ConfigureButton_Click

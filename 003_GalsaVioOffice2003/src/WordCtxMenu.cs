@@ -142,7 +142,8 @@ namespace GalsaVio.Office2003
     public string GetValue(ArrayList WordsList)
     {
       Microsoft.Office.Core.CommandBars cb=owner.word.CommandBars;
-      Microsoft.Office.Core.CommandBar PopUpMenu=cb.Add("ChoiceMenu",Microsoft.Office.Core.MsoBarPosition.msoBarPopup,omissing,omissing);
+      // Temporary, and deleted once the choice is read, so the next call can add it again.
+      Microsoft.Office.Core.CommandBar PopUpMenu=cb.Add("ChoiceMenu",Microsoft.Office.Core.MsoBarPosition.msoBarPopup,omissing,true);
       Microsoft.Office.Core.CommandBarButton tempButton;
 			
       int Count=0;
@@ -180,6 +181,7 @@ namespace GalsaVio.Office2003
           ref omissing,ref omissing ,ref omissing,ref omissing ,ref omissing,
           ref omissing,ref omissing ,ref omissing,ref omissing ,ref omissing,
           ref omissing,ref omissing);
+      PopUpMenu.Delete();
       
       int Choice=-1;
       if (oRes!=null)

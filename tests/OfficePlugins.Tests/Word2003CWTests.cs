@@ -26,6 +26,8 @@ namespace OfficePlugins.Tests
 
 			output = run.Run("Word", "11.0", Text, "key Ctrl+Space", "escape", "doc");
 			Assert.Contains("[doc] alpha alphabet alphanumeric beta |alph\\r", output);
+			// The popup is Word's bar only while it is shown.
+			Assert.DoesNotContain("ChoiceMenu", output.Substring(output.IndexOf("quit; bars left:")));
 		}
 
 		[Theory]
