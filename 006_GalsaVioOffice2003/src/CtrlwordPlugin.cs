@@ -87,7 +87,7 @@ namespace GalsaVio.Office2003
             
             object oWhat = WdConstants.wdBackward;
             object oWhere = Separators;
-            object oDirection = Word.WdCollapseDirection.wdCollapseStart; // wdCollapseStart wdCollapseEnd
+            object oDirection = Word.WdCollapseDirection.wdCollapseEnd; // wdCollapseStart wdCollapseEnd
 
             if (sel.Type == Word.WdSelectionType.wdSelectionIP)
             {
@@ -121,8 +121,8 @@ namespace GalsaVio.Office2003
                         word.Selection.InsertBefore(autText);
                     }
                 }
-                // Collapsing to the start places the caret before the inserted text; if nothing
-                // was inserted it returns to the start of the fragment.
+                // Collapsing to the end places the caret after the inserted text; if nothing was
+                // inserted it stays after the fragment.
                 word.Selection.Collapse(ref oDirection);
             }
         }
@@ -288,6 +288,7 @@ namespace GalsaVio.Office2003
             // asking.
             if (alist.Count > 1)
             {
+                ChoicedWord = "";
                 try
                 {
                     ChoicedWord = menu.GetValue(alist);
@@ -296,8 +297,8 @@ namespace GalsaVio.Office2003
                 { ShowMsg(e.ToString()); }
 
 
-                // ChoicedWord is a field, so if the menu throws, the word chosen on an earlier
-                // call is returned again.
+                // ChoicedWord is a field; it is cleared first, so if the menu throws nothing is
+                // inserted.
                 return ChoicedWord;
             }
             else 

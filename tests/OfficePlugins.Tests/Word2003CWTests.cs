@@ -22,18 +22,18 @@ namespace OfficePlugins.Tests
 			string output = run.Run("Word", "11.0", Text, "key Ctrl+Space", "click alphabet", "doc");
 
 			Assert.Contains("[popup] ChoiceMenu\n  alpha [alpha]\n  alphabet [alphabet]\n  alphanumeric [alphanumeric]\n", output);
-			Assert.Contains("[doc] alpha alphabet alphanumeric beta |alphabet\\r", output);
+			Assert.Contains("[doc] alpha alphabet alphanumeric beta alphabet|\\r", output);
 
 			output = run.Run("Word", "11.0", Text, "key Ctrl+Space", "escape", "doc");
-			Assert.Contains("[doc] alpha alphabet alphanumeric beta |alph\\r", output);
+			Assert.Contains("[doc] alpha alphabet alphanumeric beta alph|\\r", output);
 			// The popup is Word's bar only while it is shown.
 			Assert.DoesNotContain("ChoiceMenu", output.Substring(output.IndexOf("quit; bars left:")));
 		}
 
 		[Theory]
-		[InlineData("type alpha beta alph", "[doc] alpha beta |alpha\\r", null)]
-		[InlineData("type alpha beta gamm", "[doc] alpha beta |gamm\\r", "[status] Suitable words are not found")]
-		[InlineData("type alpha beta alp", "[doc] alpha beta |alp\\r", null)]
+		[InlineData("type alpha beta alph", "[doc] alpha beta alpha|\\r", null)]
+		[InlineData("type alpha beta gamm", "[doc] alpha beta gamm|\\r", "[status] Suitable words are not found")]
+		[InlineData("type alpha beta alp", "[doc] alpha beta alp|\\r", null)]
 		public void OneWordGoesInWithoutAskingAndNoneOrTooShortLeavesTheText(string type, string doc, string status)
 		{
 			string output = AddIn().Run("Word", "11.0", type, "key Ctrl+Space", "doc");
@@ -50,7 +50,7 @@ namespace OfficePlugins.Tests
 		public void ThePluginsButtonDoesWhatTheKeyDoes()
 		{
 			string output = AddIn().Run("Word", "11.0", "type alpha beta alph", "click Complete Word 2003", "doc");
-			Assert.Contains("[doc] alpha beta |alpha\\r", output);
+			Assert.Contains("[doc] alpha beta alpha|\\r", output);
 		}
 
 		[Fact]
@@ -59,7 +59,7 @@ namespace OfficePlugins.Tests
 			string output = AddIn().Run("Word", "12.0", Text, "key Ctrl+Space", "click alphanumeric", "doc");
 
 			Assert.Contains("[popup] ChoiceMenu\n  alpha [alpha]\n  alphabet [alphabet]\n  alphanumeric [alphanumeric]\n", output);
-			Assert.Contains("[doc] alpha alphabet alphanumeric beta |alphanumeric\\r", output);
+			Assert.Contains("[doc] alpha alphabet alphanumeric beta alphanumeric|\\r", output);
 		}
 
 		[Fact]
@@ -70,11 +70,11 @@ namespace OfficePlugins.Tests
 				"select Complete Word 200&3", "show", "set WordPartLen 3", "set SearchAutoText True", "press OK", "key Ctrl+Space", "doc");
 
 			Assert.Contains("    SearchRegionSize = 10000\n", output);
-			Assert.Contains("[doc] beta |alpaca\\r", output);
+			Assert.Contains("[doc] beta alpaca|\\r", output);
 			Assert.Contains("partlen=\"3\"", run.ReadUnicode("Plugins/Complete Word 200&3.config"));
 
 			output = run.Run("Word", "11.0", "autotext alpaca", "type beta alp", "key Ctrl+Space", "doc");
-			Assert.Contains("[doc] beta |alpaca\\r", output);
+			Assert.Contains("[doc] beta alpaca|\\r", output);
 		}
 
 		[Fact]
