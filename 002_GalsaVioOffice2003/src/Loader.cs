@@ -174,6 +174,8 @@ namespace GalsaVio.Office2003
 				}
 				catch ( Exception )
 				{
+					// Loading falls back to this domain, so the new one is not needed.
+					Unload(appDomain);
 				}
 
 
@@ -221,7 +223,8 @@ namespace GalsaVio.Office2003
 				}
 				catch
 				{
-					return new DL(new PluginList(),null,null);
+					// The remote domain is handed back, so the caller can unload it.
+					return new DL(new PluginList(),null,appDomain);
 				}
 				finally{}
 			}
@@ -369,7 +372,7 @@ namespace GalsaVio.Office2003
 			{
 				cr = compiler.CompileAssemblyFromFile(cp,filename);
 
-				compileError  = (cr.Errors.Count != 0 || cr.Errors.HasErrors);
+				compileError  = cr.Errors.HasErrors;
 				// Touching the types forces the compiled assembly to load, so a broken result goes
 				// through the error path.
 				z=cr.CompiledAssembly.GetTypes().Length;
@@ -389,10 +392,11 @@ namespace GalsaVio.Office2003
 				// The log is appended to, so repeated failures pile up in the same file.
 				StreamWriter log = new StreamWriter(LogFileName,true,Encoding.Unicode);
 				log.WriteLine("Compiled at {0}",DateTime.Now);
-				for (int i = 0; i < cr.Output.Count; i++)
+				// cr is null when the compiler itself threw.
+				for (int i = 0; cr != null && i < cr.Output.Count; i++)
 					log.WriteLine(cr.Output[i]);
 				log.WriteLine("Errors:");
-				for (int i = 0; i < cr.Errors.Count; i++)
+				for (int i = 0; cr != null && i < cr.Errors.Count; i++)
 					log.WriteLine(cr.Errors[i].ToString());
 				log.WriteLine(new string('-',33));
 				log.WriteLine();
@@ -442,10 +446,12 @@ namespace GalsaVio.Office2003
 						MessageBox.Show(creatdAsmName.CodeBase+" not found :(","JS compiling");
 					}
 				}
-				// The generated DLL is deleted once the assembly has been loaded.
+				// The generated DLL is deleted once the assembly has been loaded; a file the load
+				// keeps locked stays.
 				FileInfo fi2 = new FileInfo( ((FileSystemInfo)fi).FullName);
 				if (fi2.Exists)
-					fi2.Delete();
+					try { fi2.Delete(); }
+					catch (IOException) { }
 				return createdAssembly;
 			}
 		}
@@ -459,8 +465,8 @@ namespace GalsaVio.Office2003
 			// Configure parameters
 			CompilerParameters cp = new CompilerParameters();
 			cp.GenerateExecutable = false;
-			// Because the assembly is built in memory, a successful compile normally finds no
-			// output file on disk, and null is returned.
+			// The assembly is built in memory: a successful compile that leaves no output file on
+			// disk gives the compiled assembly itself.
 			cp.GenerateInMemory = true;
 
 
@@ -482,7 +488,7 @@ namespace GalsaVio.Office2003
 			try
 			{
 				cr = compiler.CompileAssemblyFromFile(cp,filename);
-				compileError  = (cr.Errors.Count != 0 || cr.Errors.HasErrors);
+				compileError  = cr.Errors.HasErrors;
 			}
 			catch 
 			{
@@ -493,18 +499,18 @@ namespace GalsaVio.Office2003
 			if (compileError)
 			{
 				// Entered both on reported errors and on an exception; in the exception case cr
-				// may still be null.
-				cr.TempFiles.KeepFiles=false;
-				if (cr.Errors.Count > 0 || cr.Errors.HasErrors)// compilation error
+				// is null, and that is logged as a failure too.
+				if (cr != null) cr.TempFiles.KeepFiles=false;
+				if (cr == null || cr.Errors.Count > 0 || cr.Errors.HasErrors)// compilation error
 				{
 					// * Create a log file with the compilation error.
 					string LogFileName=filename+".log";
 					StreamWriter log = new StreamWriter(LogFileName,true,Encoding.Unicode);
 					log.WriteLine("Compiled at {0}",DateTime.Now);
-					for (int i = 0; i < cr.Output.Count; i++)
+					for (int i = 0; cr != null && i < cr.Output.Count; i++)
 						log.WriteLine(cr.Output[i]);
 					log.WriteLine("Errors:");
-					for (int i = 0; i < cr.Errors.Count; i++)
+					for (int i = 0; cr != null && i < cr.Errors.Count; i++)
 						log.WriteLine(cr.Errors[i].ToString());
 					log.WriteLine(new string('-',33));
 					log.WriteLine();
@@ -545,6 +551,8 @@ namespace GalsaVio.Office2003
 						{
 						}
 					}
+					else
+						createdAssembly = cr.CompiledAssembly;
 					return createdAssembly;
 			}
 		}
@@ -569,10 +577,10 @@ namespace GalsaVio.Office2003
 
 #region Run methods in the second AppDomain
 		/// <summary>
-		/// An instance method, so calling it through the remote proxy runs the scan inside the
-		/// loader's domain.
+		/// A public instance method, so calling it through the remote proxy runs the scan inside
+		/// the loader's domain.
 		/// </summary>
-		private PluginList RemoteLoadUserAssemblies(string pluginAssemblyDirectory,string[] BaseModules,
+		public PluginList RemoteLoadUserAssemblies(string pluginAssemblyDirectory,string[] BaseModules,
 			AppDomain ToDomain, bool DeepLoad, string PluginClassName, string AppName)
 		{
 			return LoadUserAssemblies(pluginAssemblyDirectory,BaseModules,ToDomain,DeepLoad,PluginClassName,AppName);

@@ -209,8 +209,8 @@ namespace GalsaVio.Office2003
 
 		/// <summary>
 		/// Falls back to a WinForms message box when the host has no Assistant or it cannot be
-		/// shown; the Assistant's visibility is restored afterwards. The result is always -1, not
-		/// the button pressed.
+		/// shown; the Assistant's visibility is restored afterwards. The result is the button
+		/// pressed, or -1 (OK) when the Assistant failed.
 		/// </summary>
 		public Microsoft.Office.Core.MsoBalloonButtonType ShowMsg(
 			string text, string caption, 
@@ -219,6 +219,7 @@ namespace GalsaVio.Office2003
 		{
 			Microsoft.Office.Core.Assistant a=null;
 			bool visible=false;
+			Microsoft.Office.Core.MsoBalloonButtonType result=(Microsoft.Office.Core.MsoBalloonButtonType)(-1);
 			try 
 			{
 				// Late binding is used because oApp can be any Office application object.
@@ -226,7 +227,7 @@ namespace GalsaVio.Office2003
 			}
 			catch (Exception){}
 			if (a==null)
-				MessageBox.Show(text,caption,mso2formsButtons(buttons),mso2formsIcon(icon),MessageBoxDefaultButton.Button1);
+				result=forms2msoResult(MessageBox.Show(text,caption,mso2formsButtons(buttons),mso2formsIcon(icon),MessageBoxDefaultButton.Button1));
 			else
 				try
 				{
@@ -240,10 +241,10 @@ namespace GalsaVio.Office2003
 						b.Button=buttons;
 						b.Icon=icon;
 						b.Mode=Microsoft.Office.Core.MsoModeType.msoModeModal;
-						b.Show();
+						result=b.Show();
 					}
 					else
-						MessageBox.Show(text,caption,mso2formsButtons(buttons),mso2formsIcon(icon),MessageBoxDefaultButton.Button1);
+						result=forms2msoResult(MessageBox.Show(text,caption,mso2formsButtons(buttons),mso2formsIcon(icon),MessageBoxDefaultButton.Button1));
 					a.Visible=visible;
 				}
 				catch (Exception e)
@@ -251,7 +252,20 @@ namespace GalsaVio.Office2003
 					MessageBox.Show(e.ToString(),"Assistant");
 					return (Microsoft.Office.Core.MsoBalloonButtonType)(-1);
 				}
-			return (Microsoft.Office.Core.MsoBalloonButtonType)(-1);
+			return result;
+		}
+		private Microsoft.Office.Core.MsoBalloonButtonType forms2msoResult(DialogResult dr)
+		{
+			switch (dr)
+			{
+				case DialogResult.Cancel: return Microsoft.Office.Core.MsoBalloonButtonType.msoBalloonButtonCancel;
+				case DialogResult.Yes: return Microsoft.Office.Core.MsoBalloonButtonType.msoBalloonButtonYes;
+				case DialogResult.No: return Microsoft.Office.Core.MsoBalloonButtonType.msoBalloonButtonNo;
+				case DialogResult.Abort: return Microsoft.Office.Core.MsoBalloonButtonType.msoBalloonButtonAbort;
+				case DialogResult.Retry: return Microsoft.Office.Core.MsoBalloonButtonType.msoBalloonButtonRetry;
+				case DialogResult.Ignore: return Microsoft.Office.Core.MsoBalloonButtonType.msoBalloonButtonIgnore;
+				default: return Microsoft.Office.Core.MsoBalloonButtonType.msoBalloonButtonOK;
+			}
 		}
 		private MessageBoxIcon mso2formsIcon(Microsoft.Office.Core.MsoIconType msoI)
 		{

@@ -86,16 +86,22 @@ namespace OfficePlugins.Tests
 			Assert.Contains("Hello, Any Programs [", output);
 		}
 
+		/// <summary>A plugin that asks a yes/no question and tells the answer that ShowMsg gave it.</summary>
+		private const string Ask = "Imports GalsaVio.Office2003\nImports Microsoft.Office.Core\n<PlugName(\"Ask\")> Public Class Ask\n  Inherits OfficePlugin\n" +
+			"  Public Overrides Sub DoAction()\n    ShowMsg(\"You pressed \" & ShowMsg(\"Sure?\", Name, MsoButtonSetType.msoButtonSetYesNo).ToString(), Name)\n  End Sub\nEnd Class\n";
+
 		[Fact]
 		public void PluginsInASeparateDomainAnswerTheirButtons()
 		{
 			HostRun run = AddIn();
 			WriteConfig(run, false, true, "Button");
 			run.Write("Plugins/VbHello.vb", Vb);
-			string output = run.Run("Outlook", "11.0", "click Hello, Any Programs", "click VB Hello");
+			run.Write("Plugins/Ask.vb", Ask);
+			string output = run.Run("Outlook", "11.0", "click Hello, Any Programs", "click VB Hello", "click Ask", "press Yes");
 
 			Assert.Contains("Sample Hello plugin: We are in Outlook", output);
 			Assert.Contains("VB Hello: Hello from VB in Outlook", output);
+			Assert.Contains("Ask: You pressed msoBalloonButtonYes", output);
 			Assert.DoesNotContain("[window]", output);
 		}
 
