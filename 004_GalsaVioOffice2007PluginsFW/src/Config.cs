@@ -1,43 +1,73 @@
-using System.Reflection;
-using System.Runtime.CompilerServices;
+using System;
+using GalsaVio.Globalization;
+using System.Drawing.Design;
+using System.Xml.Serialization;
+using System.Xml;
+using System.Windows.Forms;
 
-// Information about this assembly is defined by the following
-// attributes. 
-//
-// change them to the information which is associated with the assembly
-// you compile.
+namespace GalsaVio.Office2007.PluginsFW
+{
+	[Serializable,System.Xml.Serialization.XmlRoot("cfg")]
 
-[assembly: AssemblyTrademark("")]
-[assembly: AssemblyCulture("")]
+	public abstract class Config: GlobalizedObject
+	{
+		public object RestoreFrom(string FileName)
+		{
+			Type this_type = this.GetType();
+			XmlSerializer serializer = new XmlSerializer(this_type);
 
-// The assembly version has following format :
-//
-// Major.Minor.Build.Revision
-//
-// You can specify all values by your own or you can build default build and revision
-// numbers with the '*' character (the default):
+			// Unknown elements and attributes are ignored, so older or newer files still load.
+			serializer.UnknownNode += new XmlNodeEventHandler(serializer_UnknownNode);
+			serializer.UnknownAttribute += new XmlAttributeEventHandler(serializer_UnknownAttribute);
 
-[assembly: AssemblyVersion("2.5.1.0")]
+			XmlTextReader reader = null;
+			try
+			{
+				reader = new XmlTextReader(FileName);
+				// With no resolver, external entities and DTDs are not fetched while reading the
+				// file.
+				reader.XmlResolver = null;
+				// This returns a new object of the runtime type and does not fill this instance.
+				// Any failure gives null.
+				return serializer.Deserialize(reader);
+					   
+			}
+			catch { return null;}
+			finally{if (reader != null) reader.Close();}
+		}
 
-// The following attributes specify the key for the sign of your assembly. See the
-// .NET Framework documentation for more information about signing.
-// This is not required, if you don't want signing let these attributes like they're.
+		public bool SaveTo(string FileName)
+		{
+			Type this_type = this.GetType();
+			XmlTextWriter writer=null;
+			try
+			{
+				XmlSerializer serializer = new XmlSerializer(this_type);
+				// Saving overwrites the file in UTF-16. Errors are shown to the user and reported
+				// as false.
+				writer = new XmlTextWriter(FileName, System.Text.Encoding.Unicode);
+				writer.Formatting = Formatting.Indented;
+				serializer.Serialize(writer, this);
+				return true;
+			}
+			catch (Exception e)
+			{
+				MessageBox.Show(e.Message, "Error while save config");
+				return false;
 
-#if DEBUG
-[assembly: AssemblyDelaySign(true)]
-[assembly: AssemblyConfiguration("DEBUG")]
-[assembly: AssemblyKeyFile(@"C_Prj/ASStrongName.snk")]
-#else
-[assembly: AssemblyDelaySign(false)]
-[assembly: AssemblyConfiguration("RELEASE")]
-[assembly: AssemblyKeyFile(@"ASStrongName.snk")]
-#endif
+			}
+			finally
+			{
+				if (writer != null)	writer.Close();
+			}
+		}
 
-[assembly: AssemblyDescription(".NetPlugins 4 Office12")]
-[assembly: AssemblyFileVersion("2.6.6.4")]
-[assembly: AssemblyCompany("")]
-[assembly: AssemblyProduct("Office2007.PluginsFW")]
-[assembly: AssemblyInformationalVersion("2.6.6 - Build 4 | .Net Release")]
-[assembly: AssemblyCopyright("Copyright © 2007 Contoso")]
+		void serializer_UnknownNode(object sender, XmlNodeEventArgs e)
+		{
+		}
 
-[assembly: AssemblyTitle("Office2007.PluginsFW")]
+		void serializer_UnknownAttribute(object sender, XmlAttributeEventArgs e)
+		{
+		}
+	}
+}
