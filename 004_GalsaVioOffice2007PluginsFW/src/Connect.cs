@@ -119,7 +119,7 @@ namespace GalsaVio.Office2007.PluginsFW
 
 			// When the dispatcher reports it is not running, the reference is dropped so that
 			// shutdown has nothing to release.
-			if (!PluginsDispatcher.IamRunnung) PluginsDispatcher = null;
+			if (!PluginsDispatcher.IamRunning) PluginsDispatcher = null;
 		}
 		/// <summary>
 		///   Implements the OnBeginShutdown method of the IDTExtensibility2 interface.

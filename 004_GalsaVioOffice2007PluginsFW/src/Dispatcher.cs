@@ -25,7 +25,7 @@ namespace GalsaVio.Office2007.PluginsFW
 		private CommandBarControl pluginsMenu;
 		private List<IOfficePlugin> availablePlugins;
 
-		// Am I runung?
+		// Am I running?
 		private bool imrunning;
 
 		private Globalizer localStrings;
@@ -79,9 +79,7 @@ namespace GalsaVio.Office2007.PluginsFW
 
 			appName = appObject.GetType().InvokeMember("Name", BindingFlags.GetProperty, null, appObject, null).ToString();
 
-			bool canRun = false;
-
-			canRun = RunInApps.IndexOf("*") > -1 || Contains(appName, RunInApps);
+			bool canRun = RunInApps.IndexOf("*") > -1 || Contains(appName, RunInApps);
 
 			appVersion = appObject.GetType().InvokeMember("Version", BindingFlags.GetProperty, null, appObject, null).ToString();
 
@@ -226,7 +224,7 @@ namespace GalsaVio.Office2007.PluginsFW
 			if (CreatePluginsMenuControl()) InitAllPlugins(appObject, pluginsMenu);
 		}
 
-		public void InitAllPlugins(Object applcation, CommandBarControl menu)
+		public void InitAllPlugins(Object application, CommandBarControl menu)
 		{
 			AvailablePlugins.Sort(delegate(IOfficePlugin x, IOfficePlugin y)
 			{
@@ -235,10 +233,10 @@ namespace GalsaVio.Office2007.PluginsFW
 
 			foreach (IOfficePlugin plugin in AvailablePlugins)
 			{
-				InitPlugin(applcation, menu, plugin);
+				InitPlugin(application, menu, plugin);
 			}
 
-			if (System.DBNull.Value == applcation || applcation == null) //closing
+			if (System.DBNull.Value == application || application == null) //closing
 			{
 				if (pluginsDomain != null && pluginsDomain != AppDomain.CurrentDomain)
 				{
@@ -255,7 +253,7 @@ namespace GalsaVio.Office2007.PluginsFW
 			}
 		}
 
-		private void InitPlugin(Object applcation, CommandBarControl menu, IOfficePlugin plugin)
+		private void InitPlugin(Object application, CommandBarControl menu, IOfficePlugin plugin)
 		{
 			OfficePlugin op;
 			try
@@ -272,7 +270,7 @@ namespace GalsaVio.Office2007.PluginsFW
 					{
 					}
 				}
-                op.InitializePlugin(applcation, menu, delegate(string key)
+                op.InitializePlugin(application, menu, delegate(string key)
                 {
                     return localStrings[key];
                 });
@@ -280,14 +278,14 @@ namespace GalsaVio.Office2007.PluginsFW
 				//here we release created plugins, but they are private in their domanins, 
 				//so when we close our domain then they unload with this domain
 				// OUTLOOK as always makes here problems - it doesn't close domain, when closing app object, so I placed trigger below
-				if (DBNull.Value == applcation || applcation == null)
+				if (DBNull.Value == application || application == null)
 				{
 					op = null;
 				}
 			}
 			catch (Exception ex)
 			{
-				if (System.DBNull.Value != applcation && applcation != null)
+				if (System.DBNull.Value != application && application != null)
 				{
 					MessageBox.Show(ex.Message + "\n" + ex.StackTrace + "\n" + plugin.Name, "Init plugins");
 				}
@@ -328,16 +326,16 @@ namespace GalsaVio.Office2007.PluginsFW
 
 			pluginAssemblyDirectory = Path.Combine(new FileInfo(this.GetType().Module.FullyQualifiedName).DirectoryName, pluginSubdir);
 
-			ArrayList systemBaseTypes = new ArrayList();
+			ArrayList baseModules = new ArrayList();
 
-			systemBaseTypes.Add("System.dll");
+			baseModules.Add("System.dll");
 
 			for (int i = 0; i < baseTypes.Length; i++)
 			{
-				string st;
+				string moduleName;
 				try
 				{
-					st = GetModuleName(baseTypes[i], assemblyDirectory);
+					moduleName = GetModuleName(baseTypes[i], assemblyDirectory);
 				}
 
 				catch (Exception ex)
@@ -345,12 +343,12 @@ namespace GalsaVio.Office2007.PluginsFW
 					MessageBox.Show(ex.Message, "Type '" + baseTypes[i] + "'");
 					continue;
 				}
-				systemBaseTypes.Add(st);
+				baseModules.Add(moduleName);
 			}
 
-			DL loader = Loader.PlugsLoader(
+			DL loaded = Loader.PlugsLoader(
 				cfg.PathWithPlugins,
-				(string[])systemBaseTypes.ToArray(typeof(string)),
+				(string[])baseModules.ToArray(typeof(string)),
 				assemblyDirectory,
 				loadLocally,
 				deepLoad,
@@ -359,8 +357,8 @@ namespace GalsaVio.Office2007.PluginsFW
 				plugFileNameExtensions,
 				genericDllPrefix);
 
-			availablePlugins = loader.AvailablePlugins;
-			pluginsDomain = loader.Domain;
+			availablePlugins = loaded.AvailablePlugins;
+			pluginsDomain = loaded.Domain;
 
 			if (balloon != null)
 			{
@@ -485,7 +483,7 @@ namespace GalsaVio.Office2007.PluginsFW
 			}
 		}
 
-		public bool IamRunnung
+		public bool IamRunning
 		{
 			get
 			{
@@ -608,22 +606,22 @@ namespace GalsaVio.Office2007.PluginsFW
 				configChanged = false;
 				cform.ClearPluginList();
 
-				string k;
-				OfficePlugin o = null;
+				string pluginName;
+				OfficePlugin plugin = null;
 
-				foreach (IOfficePlugin z in availablePlugins)
+				foreach (IOfficePlugin p in availablePlugins)
 				{
-					k = "";
-					o = null;
+					pluginName = "";
+					plugin = null;
 					try
 					{
-						o = (OfficePlugin)z;
-						k = o.Name;
-						cform.AddPluginConfig(k, o.Config);
+						plugin = (OfficePlugin)p;
+						pluginName = plugin.Name;
+						cform.AddPluginConfig(pluginName, plugin.Config);
 					}
 					catch (Exception ex)
 					{
-						MessageBox.Show(ex.ToString(), "Config " + k);
+						MessageBox.Show(ex.ToString(), "Config " + pluginName);
 					}
 				}
 
@@ -658,8 +656,7 @@ namespace GalsaVio.Office2007.PluginsFW
 							{
 								foreach (IOfficePlugin plug in availablePlugins)
 								{
-									k = plug.Name;
-									if (k == key)
+									if (plug.Name == key)
 									{
 										((OfficePlugin)plug).Config = cform.PluginConfigs[key];
 										break;

@@ -46,7 +46,7 @@ namespace GalsaVio.Office2007.PluginsFW
 		private static ClientSponsor loaderSponsor;
 
 		/// <summary>
-		///   Non-lazy static constuctor to comleit static fields initialization
+		///   Non-lazy static constructor to complete static fields initialization
 		/// </summary>
 		static Loader()
 		{
@@ -186,9 +186,9 @@ namespace GalsaVio.Office2007.PluginsFW
 					// capitals never matches. An empty prefix matches every file and skips all
 					// DLLs.
 					if (assemblyFile.FullName.ToLower().IndexOf(genericDllPrefix) != -1) continue;
-					AssemblyName asemblRef = new AssemblyName();
-					asemblRef.CodeBase = assemblyFile.FullName;
-					List<IOfficePlugin> plugins = LoadAssembly(asemblRef, ToDomain, PluginClassName, AppName);
+					AssemblyName assemblyRef = new AssemblyName();
+					assemblyRef.CodeBase = assemblyFile.FullName;
+					List<IOfficePlugin> plugins = LoadAssembly(assemblyRef, ToDomain, PluginClassName, AppName);
 					plugins.ForEach(delegate(IOfficePlugin p) { p.LoadedFromDirectory = dir; });
 					plugins.ForEach(delegate(IOfficePlugin pl) { availablePlugins.Add(pl); });
 				}
@@ -245,7 +245,7 @@ namespace GalsaVio.Office2007.PluginsFW
 		private static Assembly CompileAndGetAssembly(string filename, string[] ReferencedAssemblies, string genericDllPrefix)
 		{
 			// A null prefix becomes empty, so the output name is the source name plus ".dll".
-			string Prfx = string.IsNullOrEmpty(genericDllPrefix) ? string.Empty : genericDllPrefix;
+			string prefix = string.IsNullOrEmpty(genericDllPrefix) ? string.Empty : genericDllPrefix;
 
 			FileInfo fi = new FileInfo(filename);
 			string Ext = fi.Extension;
@@ -254,9 +254,9 @@ namespace GalsaVio.Office2007.PluginsFW
 			switch (Ext)
 			{
 				case ".vb":
-					return CompileVBNET(filename, ReferencedAssemblies, Prfx);
+					return CompileVBNET(filename, ReferencedAssemblies, prefix);
 				case ".js":
-					return CompileJSNET(filename, ReferencedAssemblies, Prfx);
+					return CompileJSNET(filename, ReferencedAssemblies, prefix);
 			}
 			return null;
 		}
@@ -283,7 +283,7 @@ namespace GalsaVio.Office2007.PluginsFW
 				gotErrors = results.Errors.HasErrors;
 				// Touching CompiledAssembly forces the load inside the try, so a broken output is
 				// reported as a compile failure instead of being thrown later.
-				int zz = results.CompiledAssembly.GetTypes().Length;
+				results.CompiledAssembly.GetTypes();
 			}
 			catch (Exception e)
 			{
@@ -394,17 +394,17 @@ namespace GalsaVio.Office2007.PluginsFW
 			else
 			{
 				Assembly assemblyReferenced = null;
-				AssemblyName asemblRef = new AssemblyName(); ;
+				AssemblyName assemblyRef = new AssemblyName();
 
-				asemblRef.CodeBase = options.OutputAssembly;
-				fi = new FileInfo(asemblRef.CodeBase);
+				assemblyRef.CodeBase = options.OutputAssembly;
+				fi = new FileInfo(assemblyRef.CodeBase);
 				if (fi.Exists)
 				{
 					try
 					{
 						// Loading by code base reads the file before it is deleted. If the load
 						// fails, null is returned and the file stays.
-						assemblyReferenced = AppDomain.CurrentDomain.Load(asemblRef);
+						assemblyReferenced = AppDomain.CurrentDomain.Load(assemblyRef);
 						fi.Delete();
 					}
 					catch
@@ -422,18 +422,17 @@ namespace GalsaVio.Office2007.PluginsFW
 		/// <returns>Массив ссылок на подкаталоги</returns>
 		private static List<string> GetAllDirs(string StartDir)
 		{
-			List<string> FilesList = new List<string>();
-			FilesList.Add(StartDir);
+			List<string> dirs = new List<string>();
+			dirs.Add(StartDir);
 			DirectoryInfo dir = new DirectoryInfo(StartDir);
 			foreach (DirectoryInfo di in dir.GetDirectories())
 			{
 				// Folders whose names start with a dot are skipped together with everything below
 				// them.
 				if (di.Name.IndexOf(".")==0) continue;
-				List<string> tmp = GetAllDirs(di.FullName);
-				FilesList.AddRange(tmp);
+				dirs.AddRange(GetAllDirs(di.FullName));
 			}
-			return FilesList;
+			return dirs;
 		}
 
 		/// <summary>
@@ -445,9 +444,9 @@ namespace GalsaVio.Office2007.PluginsFW
 		{
 			List<string> AllDirsList = new List<string>();
 
-			foreach (string mask in StartDirs)
+			foreach (string startDir in StartDirs)
 			{
-				AllDirsList.AddRange(GetAllDirs(mask));
+				AllDirsList.AddRange(GetAllDirs(startDir));
 			}
 			return AllDirsList.ToArray();
 		}
@@ -492,7 +491,6 @@ namespace GalsaVio.Office2007.PluginsFW
 					MessageBox.Show(e.Message, "Loading OfficePlugins error (" + type.FullName + ")", MessageBoxButtons.OK, MessageBoxIcon.Error);
 					return;
 				}
-				string TST = type.Name;
 				IOfficePlugin instance = newInst as IOfficePlugin;
 				if (instance != null)
 					plugins.Add(instance);

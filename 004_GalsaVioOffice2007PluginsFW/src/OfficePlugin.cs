@@ -366,13 +366,13 @@ namespace GalsaVio.Office2007.PluginsFW
         /// <summary>
         /// Uses the host's Office Assistant by late binding when it exists, otherwise a MessageBox.
         /// The assistant's visibility is restored afterwards. The result is the button pressed, or
-        /// -1 (OK) when the assistant failed.
+        /// OK when the assistant failed.
         /// </summary>
         public Office.MsoBalloonButtonType ShowMsg(string text, string caption, Office.MsoButtonSetType buttons, Office.MsoIconType icon)
         {
             Microsoft.Office.Core.Assistant MyOfficeAssistant = null;
-            bool asV = false;
-            MsoBalloonButtonType result = (MsoBalloonButtonType)(-1);
+            bool wasVisible = false;
+            MsoBalloonButtonType result = MsoBalloonButtonType.msoBalloonButtonOK;
 
             try { MyOfficeAssistant = (Microsoft.Office.Core.Assistant)oApp.GetType().InvokeMember("Assistant", BindingFlags.GetProperty, null, oApp, null); }
             catch
@@ -390,19 +390,19 @@ namespace GalsaVio.Office2007.PluginsFW
             {
                 try
                 {
-                    asV = MyOfficeAssistant.Visible;
+                    wasVisible = MyOfficeAssistant.Visible;
                     MyOfficeAssistant.Visible = true;
                     // Setting Visible may not take effect. When it stays hidden, a MessageBox is
                     // shown instead.
                     if (MyOfficeAssistant.Visible)
                     {
-                        Microsoft.Office.Core.Balloon NewBaloon = MyOfficeAssistant.NewBalloon;
-                        NewBaloon.Heading = caption;
-                        NewBaloon.Text = text;
-                        NewBaloon.Button = buttons;
-                        NewBaloon.Icon = icon;
-                        NewBaloon.Mode = MsoModeType.msoModeModal;
-                        result = NewBaloon.Show();
+                        Microsoft.Office.Core.Balloon balloon = MyOfficeAssistant.NewBalloon;
+                        balloon.Heading = caption;
+                        balloon.Text = text;
+                        balloon.Button = buttons;
+                        balloon.Icon = icon;
+                        balloon.Mode = MsoModeType.msoModeModal;
+                        result = balloon.Show();
                     }
                     else
                     {
@@ -414,7 +414,7 @@ namespace GalsaVio.Office2007.PluginsFW
                     }
                     // Runs only if no exception was thrown earlier in the block. An exception is
                     // shown as text instead.
-                    MyOfficeAssistant.Visible = asV;
+                    MyOfficeAssistant.Visible = wasVisible;
                 }
                 catch (Exception ex)
                 {
