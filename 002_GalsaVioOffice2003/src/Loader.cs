@@ -64,7 +64,7 @@ namespace GalsaVio.Office2003
 		/// Tries a separate domain first unless LoadLocally is set; if creating it or making a
 		/// loader in it fails, it falls back to loading into the current domain.
 		/// </summary>
-		public static DL GetPlugsLoader(string pluginPath,string[] BaseModules,string FarNetDirName,bool LoadLocally, bool DeepLoad, string PluginClassName,string AppName)
+		public static DL GetPlugsLoader(string pluginPath,string[] BaseModules,string AssemblyDirName,bool LoadLocally, bool DeepLoad, string PluginClassName,string AppName)
 		{
 
 
@@ -72,12 +72,11 @@ namespace GalsaVio.Office2003
 			Loader loader = null;
 
 
-			string FarNetDir=FarNetDirName;
-			string curentDirArg = @".\";
-			string curentDirSecond = @"..\";
-			string pluginLastPath=System.IO.Path.Combine(FarNetDir,pluginPath);
+			string currentDir = @".\";
+			string parentDir = @"..\";
+			string pluginLastPath=System.IO.Path.Combine(AssemblyDirName,pluginPath);
 			
-			string CachePath=System.IO.Path.Combine(FarNetDir,"$ShCopy$");
+			string CachePath=System.IO.Path.Combine(AssemblyDirName,"$ShCopy$");
 
 			string ShadowCopyDirs=pluginLastPath;
 
@@ -93,7 +92,7 @@ namespace GalsaVio.Office2003
 			AppDomainSetup appDomainSetup=new AppDomainSetup();
 			// ShadowCopyDirectories is limited to the plugin folder, so only plugin DLLs there are
 			// shadow copied and the originals stay replaceable.
-			appDomainSetup.ApplicationBase="file://" + FarNetDir;
+			appDomainSetup.ApplicationBase="file://" + AssemblyDirName;
 			appDomainSetup.ApplicationName = appDomainName+"_rem";// just for remote access
 
 			
@@ -117,10 +116,6 @@ namespace GalsaVio.Office2003
 				{
 				}
 
-			string BaseDir;
-			string SearchPath;
-			string ShadowDir;
-			string CachePth;
 			if (appDomain !=null)
 				try
 				{
@@ -134,17 +129,11 @@ namespace GalsaVio.Office2003
 					// its parent and the plugin subfolder.
 					appDomain.SetCachePath( CachePath );
 
-					appDomain.AppendPrivatePath( curentDirArg );
+					appDomain.AppendPrivatePath( currentDir );
 			
-					appDomain.AppendPrivatePath( curentDirSecond );
+					appDomain.AppendPrivatePath( parentDir );
 			
 					appDomain.AppendPrivatePath( pluginPath );
-
-				
-					BaseDir="BaseDir: "+ appDomain.BaseDirectory;
-					SearchPath="SearchPath: "+appDomain.RelativeSearchPath;
-					ShadowDir="ShadowedDir: "+appDomain.SetupInformation.ShadowCopyDirectories;
-					CachePth="CachePath: "+appDomain.SetupInformation.CachePath;
 
 					
 					// The loader's own assembly must load in the new domain before CreateInstance
@@ -183,9 +172,9 @@ namespace GalsaVio.Office2003
 
 			// These change the current domain's settings at run time; they take effect even when
 			// loading went remote, so later local loads probe the same folders.
-			currentAppDomain.SetData("APPBASE", "file://" + FarNetDir);
-			currentAppDomain.AppendPrivatePath( curentDirArg );
-			currentAppDomain.AppendPrivatePath( curentDirSecond );		
+			currentAppDomain.SetData("APPBASE", "file://" + AssemblyDirName);
+			currentAppDomain.AppendPrivatePath( currentDir );
+			currentAppDomain.AppendPrivatePath( parentDir );		
 			currentAppDomain.AppendPrivatePath( pluginPath );		
 			
 			currentAppDomain.SetData("APP_NAME", appDomainName+"_local");
@@ -249,14 +238,14 @@ namespace GalsaVio.Office2003
 		public static PluginList LoadAssembly(AssemblyName fileRef,AppDomain ToDomain, string PluginClassName, string AppName)
 		{
 			PluginList available = new PluginList();
-			Assembly ass=null;
+			Assembly assembly=null;
 			try
 			{				
 				if (ToDomain==null)
-					ass = AppDomain.CurrentDomain.Load( fileRef );
+					assembly = AppDomain.CurrentDomain.Load( fileRef );
 				else
-					ass = ToDomain.Load( fileRef );					
-				available  = LoadAssembly(ass, PluginClassName, AppName);
+					assembly = ToDomain.Load( fileRef );					
+				available  = LoadAssembly(assembly, PluginClassName, AppName);
 			}
 			catch( Exception exc )
 			{
@@ -367,7 +356,6 @@ namespace GalsaVio.Office2003
 			// Invoke compilation
 			CompilerResults cr=null;
 			bool compileError = false;
-			int z;
 			try
 			{
 				cr = compiler.CompileAssemblyFromFile(cp,filename);
@@ -375,7 +363,7 @@ namespace GalsaVio.Office2003
 				compileError  = cr.Errors.HasErrors;
 				// Touching the types forces the compiled assembly to load, so a broken result goes
 				// through the error path.
-				z=cr.CompiledAssembly.GetTypes().Length;
+				cr.CompiledAssembly.GetTypes();
 			}
 			catch (Exception e)
 			{
@@ -426,15 +414,15 @@ namespace GalsaVio.Office2003
 				}
 				else
 				{
-					// * Compilation failed. use teh cached assembly.
-					AssemblyName creatdAsmName = new AssemblyName();
-					creatdAsmName.CodeBase =  cp.OutputAssembly;
-					fi=new FileInfo(creatdAsmName.CodeBase);
+					// * Compilation failed. use the cached assembly.
+					AssemblyName createdAsmName = new AssemblyName();
+					createdAsmName.CodeBase =  cp.OutputAssembly;
+					fi=new FileInfo(createdAsmName.CodeBase);
 					if (fi.Exists)
 					{
 						try
 						{
-							createdAssembly = AppDomain.CurrentDomain.Load( creatdAsmName );
+							createdAssembly = AppDomain.CurrentDomain.Load( createdAsmName );
 						}
 						catch ( Exception  e)
 						{
@@ -443,12 +431,12 @@ namespace GalsaVio.Office2003
 					}
 					else
 					{
-						MessageBox.Show(creatdAsmName.CodeBase+" not found :(","JS compiling");
+						MessageBox.Show(createdAsmName.CodeBase+" not found :(","JS compiling");
 					}
 				}
 				// The generated DLL is deleted once the assembly has been loaded; a file the load
 				// keeps locked stays.
-				FileInfo fi2 = new FileInfo( ((FileSystemInfo)fi).FullName);
+				FileInfo fi2 = new FileInfo(fi.FullName);
 				if (fi2.Exists)
 					try { fi2.Delete(); }
 					catch (IOException) { }
@@ -537,14 +525,14 @@ namespace GalsaVio.Office2003
 			{
 				Assembly createdAssembly = null;
 				// * Compilation succeed. use the compiled assembly.
-					AssemblyName creatdAsmName = new AssemblyName();
-					creatdAsmName.CodeBase =  cp.OutputAssembly;
-					fi=new FileInfo(creatdAsmName.CodeBase);
+					AssemblyName createdAsmName = new AssemblyName();
+					createdAsmName.CodeBase =  cp.OutputAssembly;
+					fi=new FileInfo(createdAsmName.CodeBase);
 					if (fi.Exists)
 					{
 						try
 						{
-							createdAssembly = AppDomain.CurrentDomain.Load( creatdAsmName );
+							createdAssembly = AppDomain.CurrentDomain.Load( createdAsmName );
 							fi.Delete();
 						}
 						catch
@@ -595,8 +583,8 @@ namespace GalsaVio.Office2003
 		/// </summary>
 		static String[] GetAllDirs(string StartDir)
 		{
-			ArrayList d = new ArrayList();
-			d.Add(StartDir);
+			ArrayList dirs = new ArrayList();
+			dirs.Add(StartDir);
 			DirectoryInfo dirInfo=new DirectoryInfo(StartDir);
 			foreach (DirectoryInfo subDir in dirInfo.GetDirectories())
 			{
@@ -605,11 +593,10 @@ namespace GalsaVio.Office2003
 					continue;
 				}
 				
-				string[] subA=GetAllDirs(subDir.FullName);
-				d.AddRange(subA);
+				dirs.AddRange(GetAllDirs(subDir.FullName));
 			}
 
-			return (string[])d.ToArray(typeof(System.String));
+			return (string[])dirs.ToArray(typeof(System.String));
 
 		}
 
@@ -626,22 +613,21 @@ namespace GalsaVio.Office2003
 				listSponsor.Register(available);
 
 			} 
-			catch ( System.Exception E ) 
+			catch
 			{
-				string EM=E.Message+"\n"+E.StackTrace;
 			}
 			
-			string[] DS;
+			string[] dirs;
 			if (!DeepLoad)
-				DS=new string[1]{
+				dirs=new string[1]{
 									pluginAssemblyDirectory};
 			else
-				DS=GetAllDirs(pluginAssemblyDirectory);
+				dirs=GetAllDirs(pluginAssemblyDirectory);
 
 
 
 			DirectoryInfo dirInfo=new DirectoryInfo(pluginAssemblyDirectory);
-			foreach (string dir in DS)
+			foreach (string dir in dirs)
 			{
 				dirInfo=new DirectoryInfo(dir);
 

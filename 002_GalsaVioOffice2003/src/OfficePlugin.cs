@@ -70,9 +70,9 @@ namespace GalsaVio.Office2003
 		}
 		private Microsoft.Office.Core.CommandBarControl GetControlByTag(Microsoft.Office.Core.CommandBarControls Ctrls, string TagString)
 		{
-			foreach(Microsoft.Office.Core.CommandBarControl ctrl2  in Ctrls)
-				if(ctrl2.Tag==TagString)
-					return ctrl2;
+			foreach(Microsoft.Office.Core.CommandBarControl ctrl  in Ctrls)
+				if(ctrl.Tag==TagString)
+					return ctrl;
 			return null;
 		}
 		public Microsoft.Office.Core.CommandBarControl MenuItem
@@ -210,47 +210,47 @@ namespace GalsaVio.Office2003
 		/// <summary>
 		/// Falls back to a WinForms message box when the host has no Assistant or it cannot be
 		/// shown; the Assistant's visibility is restored afterwards. The result is the button
-		/// pressed, or -1 (OK) when the Assistant failed.
+		/// pressed, or OK when the Assistant failed.
 		/// </summary>
 		public Microsoft.Office.Core.MsoBalloonButtonType ShowMsg(
 			string text, string caption, 
 			Microsoft.Office.Core.MsoButtonSetType buttons,
 			Microsoft.Office.Core.MsoIconType icon)
 		{
-			Microsoft.Office.Core.Assistant a=null;
+			Microsoft.Office.Core.Assistant assistant=null;
 			bool visible=false;
-			Microsoft.Office.Core.MsoBalloonButtonType result=(Microsoft.Office.Core.MsoBalloonButtonType)(-1);
+			Microsoft.Office.Core.MsoBalloonButtonType result=Microsoft.Office.Core.MsoBalloonButtonType.msoBalloonButtonOK;
 			try 
 			{
 				// Late binding is used because oApp can be any Office application object.
-				a=(Microsoft.Office.Core.Assistant)oApp.GetType().InvokeMember("Assistant",BindingFlags.GetProperty,null,oApp,null);
+				assistant=(Microsoft.Office.Core.Assistant)oApp.GetType().InvokeMember("Assistant",BindingFlags.GetProperty,null,oApp,null);
 			}
 			catch (Exception){}
-			if (a==null)
+			if (assistant==null)
 				result=forms2msoResult(MessageBox.Show(text,caption,mso2formsButtons(buttons),mso2formsIcon(icon),MessageBoxDefaultButton.Button1));
 			else
 				try
 				{
-					visible=a.Visible;
-					a.Visible=true;
-					if (a.Visible)
+					visible=assistant.Visible;
+					assistant.Visible=true;
+					if (assistant.Visible)
 					{
-						Microsoft.Office.Core.Balloon b=a.NewBalloon;
-						b.Heading=caption;
-						b.Text=text;
-						b.Button=buttons;
-						b.Icon=icon;
-						b.Mode=Microsoft.Office.Core.MsoModeType.msoModeModal;
-						result=b.Show();
+						Microsoft.Office.Core.Balloon balloon=assistant.NewBalloon;
+						balloon.Heading=caption;
+						balloon.Text=text;
+						balloon.Button=buttons;
+						balloon.Icon=icon;
+						balloon.Mode=Microsoft.Office.Core.MsoModeType.msoModeModal;
+						result=balloon.Show();
 					}
 					else
 						result=forms2msoResult(MessageBox.Show(text,caption,mso2formsButtons(buttons),mso2formsIcon(icon),MessageBoxDefaultButton.Button1));
-					a.Visible=visible;
+					assistant.Visible=visible;
 				}
 				catch (Exception e)
 				{
 					MessageBox.Show(e.ToString(),"Assistant");
-					return (Microsoft.Office.Core.MsoBalloonButtonType)(-1);
+					return Microsoft.Office.Core.MsoBalloonButtonType.msoBalloonButtonOK;
 				}
 			return result;
 		}

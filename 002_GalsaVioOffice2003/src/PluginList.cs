@@ -99,8 +99,7 @@ namespace GalsaVio.Office2003
 						return;
 					}
 					//and add it to the arraylist in the instance
-					String typeName = type.Name;
-					_plugins.Add(new Plugin(typeName,classObj));
+					_plugins.Add(new Plugin(type.Name,classObj));
 				}					
 			}
 		}
