@@ -109,7 +109,6 @@ namespace GalsaVio.Office2003
 		/// <seealso class='IDTExtensibility2' />
 		public void OnStartupComplete(ref System.Array custom)
 		{
-			object missing = Missing.Value;
 			// Late-bound through reflection because the host type varies by application; this
 			// works with any Office root object that exposes the property.
 			oName = applicationObject.GetType().InvokeMember("Name", BindingFlags.GetProperty,
@@ -126,8 +125,7 @@ namespace GalsaVio.Office2003
 			}
 			catch (Exception)
 			{
-				object oExplorer;
-				oExplorer = applicationObject.GetType().InvokeMember("ActiveExplorer",
+				object oExplorer = applicationObject.GetType().InvokeMember("ActiveExplorer",
 																	 BindingFlags.GetProperty,
 																	 null, applicationObject, null);
 				applicationObjectCommandBars =
@@ -140,11 +138,11 @@ namespace GalsaVio.Office2003
 			{
 				// Hosts without a "Standard" bar throw on the indexer; "Database" is tried next.
 				// If both are absent the exception propagates out of startup.
-				oStandardBar = (Microsoft.Office.Core.CommandBar) applicationObjectCommandBars["Standard"];
+				oStandardBar = applicationObjectCommandBars["Standard"];
 			}
 			catch (Exception)
 			{
-			    oStandardBar = (Microsoft.Office.Core.CommandBar)applicationObjectCommandBars["Database"];
+			    oStandardBar = applicationObjectCommandBars["Database"];
 			}
 
 			PluginsButton = null;
@@ -162,8 +160,6 @@ namespace GalsaVio.Office2003
 		/// <seealso class='IDTExtensibility2' />
 		public void OnBeginShutdown(ref System.Array custom)
 		{
-			object missing = Missing.Value;
-		  
 			// The dispatcher's link to the host is cleared before the reference is dropped, so it
 			// cannot reach the application after unload; a failed startup left no dispatcher.
 			if (PluginsDispatcher != null)

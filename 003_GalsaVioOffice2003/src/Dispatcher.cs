@@ -381,13 +381,11 @@ namespace GalsaVio.Office2003
 			while (myEnumerator != null && myEnumerator.MoveNext())
 			{
 				OfficePlugin iPlugin;
-				object po;
 				Plugin p = null;
 				try
 				{
 					p = (Plugin)myEnumerator.Current;
-					po = p.Instance;
-					iPlugin = ((OfficePlugin)po);
+					iPlugin = (OfficePlugin)p.Instance;
 					// Each plugin instance lives in the plugin domain, so its lease is sponsored
 					// too; MySponsor renews it for five minutes at a time.
 					ILease lease = (ILease)RemotingServices.GetLifetimeService(iPlugin);
@@ -534,17 +532,17 @@ namespace GalsaVio.Office2003
 
 			for(int i=0; i < m_BaseTypes.Length; i++)
 			{
-				string AssName;
+				string moduleName;
 				try
 				{
-					AssName = GetModuleName(m_BaseTypes[i],AssemblyDirectory);
+					moduleName = GetModuleName(m_BaseTypes[i],AssemblyDirectory);
 				} 
 				catch( Exception ex)
 				{
 					MessageBox.Show(ex.Message,"Type '" + m_BaseTypes[i] + "'");
 					continue;
 				}
-				LoadPreList.Add(AssName);
+				LoadPreList.Add(moduleName);
 			}
  
 			// The loader returns the plugin list, itself and the domain holding the plugins; these
@@ -625,8 +623,7 @@ namespace GalsaVio.Office2003
 		{
 			string FileName = CfgName(this.GetType());
 
-			object restobj = null;
-			restobj = cfg.RestoreFrom(FileName);
+			object restobj = cfg.RestoreFrom(FileName);
 			if (restobj != null)
 			{
 				cfg = (PlugDispConfig)restobj;

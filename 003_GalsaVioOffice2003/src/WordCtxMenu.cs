@@ -36,8 +36,7 @@ namespace GalsaVio.Office2003
     private void CreateModule()
     {
       // OK, try to create temporary module, that will accept user's choice from context menu
-      string ActiveTemplateName="Normal";
-      ActiveTemplateName = owner.word.NormalTemplate.Name;
+      string ActiveTemplateName = owner.word.NormalTemplate.Name;
       
       int dotPos = ActiveTemplateName.ToLower().LastIndexOf(".dot");
       if (dotPos >= 0)
@@ -56,8 +55,7 @@ namespace GalsaVio.Office2003
       m_ProjName = ActiveTemplateName;
 
       string ModName = "WordCtxMenuModule";
-      string ModDescr="";
-      ModDescr = "\r\n'*** TTT\r\n'*** Do not edit this module ***\r\n'*** generated for plugin ### ***\r\n'"
+      string ModDescr = "\r\n'*** TTT\r\n'*** Do not edit this module ***\r\n'*** generated for plugin ### ***\r\n'"
         .Replace("###", owner.Name).Replace("TTT", DateTime.Now.ToString());
 
       Microsoft.Vbe.Interop.VBComponent vbcomp=null;
@@ -88,8 +86,7 @@ namespace GalsaVio.Office2003
       cm.AddFromString(ModDescr);
 
       #region code generation
-      string s=CodeText(25);
-			cm.AddFromString( s );
+			cm.AddFromString( CodeText(25) );
       #endregion
     }
 
@@ -171,10 +168,9 @@ namespace GalsaVio.Office2003
       int Width=0;
       int Height=0;
       owner.word.Selection.Document.ActiveWindow.GetPoint(out Left,out Top,out Width,out Height, owner.word.Selection.Range);
-      PopUpMenu.ShowPopup((object)(Left+Width),(object)(Top+Height));
+      PopUpMenu.ShowPopup(Left+Width,Top+Height);
 
-			string sFun = "GetChoiceVal";
-      object oRes=owner.word.Run(sFun, ref omissing, ref omissing ,ref omissing,
+      object oRes=owner.word.Run("GetChoiceVal", ref omissing, ref omissing ,ref omissing,
           ref omissing,ref omissing,ref omissing ,ref omissing,ref omissing ,
           ref omissing,ref omissing ,ref omissing,ref omissing,ref omissing ,
           ref omissing,ref omissing ,ref omissing,ref omissing ,ref omissing,
