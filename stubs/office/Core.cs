@@ -179,12 +179,7 @@ namespace Microsoft.Office.Core
 		}
 	}
 
-	public interface _CommandBarButton
-	{
-		string Caption { get; set; }
-	}
-
-	public class CommandBarButton : CommandBarControl, _CommandBarButton
+	public class CommandBarButton : CommandBarControl
 	{
 		public stdole.IPictureDisp Picture { get; set; }
 		public stdole.IPictureDisp Mask { get; set; }

@@ -51,7 +51,7 @@ namespace GalsaVio.Office2007.Plugins.Demo
 				{
 					cfg = new HelloPluginConfig();
 					//сохраняем в cfg исходные данные
-					cfg.Caption = (Menu_Item as Microsoft.Office.Core._CommandBarButton).Caption;
+					cfg.Caption = Menu_Item.Caption;
 					cfg.Text = Text;
 				}
 				else
@@ -62,8 +62,8 @@ namespace GalsaVio.Office2007.Plugins.Demo
 					// from the current text and caption, as the Config setter does.
 					if (!String.IsNullOrEmpty(cfg.Text)) Text = cfg.Text;
 					else cfg.Text = Text;
-					if (!String.IsNullOrEmpty(cfg.Caption)) (Menu_Item as Microsoft.Office.Core._CommandBarButton).Caption = cfg.Caption;
-					else cfg.Caption = (Menu_Item as Microsoft.Office.Core._CommandBarButton).Caption;
+					if (!String.IsNullOrEmpty(cfg.Caption)) Menu_Item.Caption = cfg.Caption;
+					else cfg.Caption = Menu_Item.Caption;
 				}
 			}
 			catch (Exception ex)
@@ -88,8 +88,8 @@ namespace GalsaVio.Office2007.Plugins.Demo
 					cfg = (HelloPluginConfig)value;
 					// Empty values are filled from the current caption and text, so the saved file
 					// always holds both.
-					if (!String.IsNullOrEmpty(cfg.Caption)) (Menu_Item as Microsoft.Office.Core._CommandBarButton).Caption = cfg.Caption;
-					else cfg.Caption = (Menu_Item as Microsoft.Office.Core._CommandBarButton).Caption;
+					if (!String.IsNullOrEmpty(cfg.Caption)) Menu_Item.Caption = cfg.Caption;
+					else cfg.Caption = Menu_Item.Caption;
 					if (!String.IsNullOrEmpty(cfg.Text)) Text = cfg.Text;
 					else cfg.Text = Text;
 					SaveCfg();

@@ -22,7 +22,7 @@ namespace GalsaVio.Office2007.Plugins.Demo
 		{
 			// In an inspector window the open item's caption is shown as its subject; elsewhere
 			// the base action runs.
-			if (RunningInInspector)	ShowMsg(String.Format( "Subject:\n{0}", (outlook.ActiveInspector() as Inspector).Caption ), "I'm in Inspector");
+			if (RunningInInspector)	ShowMsg(String.Format( "Subject:\n{0}", outlook.ActiveInspector().Caption ), "I'm in Inspector");
 			else base.DoAction();
 		}
 	}
