@@ -36,7 +36,7 @@ namespace GalsaVio.Office2003
             // it after the first call.
             if (PatternCache.EscapeMap == null)
             {
-                Hashtable symbols = new Hashtable(20, (float)0.5);
+                Hashtable symbols = new Hashtable(20, 0.5f);
                 symbols.Add(".", 0);
                 symbols.Add("+", 1);
                 symbols.Add("*", 2);
@@ -82,7 +82,6 @@ namespace GalsaVio.Office2003
         public override void DoAction()
         {
             Word.Selection sel = word.Selection;
-            string ch;
             string autText = "";
             
             object oWhat = WdConstants.wdBackward;
@@ -92,7 +91,6 @@ namespace GalsaVio.Office2003
             if (sel.Type == Word.WdSelectionType.wdSelectionIP)
             {
                 long cursor = word.Selection.End;
-                ch = word.Selection.Characters.Last.Text;
                 // At the end of a line the insertion point sits after the line break, so stepping
                 // back one character keeps the backward search from stopping on that break at
                 // once.
@@ -102,15 +100,15 @@ namespace GalsaVio.Office2003
                 // the selection.
                 word.Selection.MoveStartUntil(ref oWhere, ref oWhat);
                 Word.Characters characters = word.Selection.Characters;
-                string position = "";
-                foreach (Word.Range r in characters) position = position + r.Text;
+                string fragment = "";
+                foreach (Word.Range r in characters) fragment = fragment + r.Text;
                 // Trimming drops surrounding white space picked up from the line end, so only the
                 // typed characters are counted against WordPartLen.
-                position = position.Trim();
+                fragment = fragment.Trim();
             
-                if (position.Length >= WordPartLen)
+                if (fragment.Length >= WordPartLen)
                 {
-                    autText = GetReplacement(position, MaxCounter, SearchRegionSize);
+                    autText = GetReplacement(fragment, MaxCounter, SearchRegionSize);
                     // An empty or all-blank result (no match, or the menu was dismissed) leaves
                     // the typed text in place.
                     if (autText.Trim().Length > 0)
@@ -188,8 +186,7 @@ namespace GalsaVio.Office2003
                 XmlDocument doc = new XmlDocument();  
                 try
                 {
-                    string str2 = range.get_XML(false);
-                    doc.LoadXml(str2);
+                    doc.LoadXml(range.get_XML(false));
                     XmlNamespaceManager ns = new XmlNamespaceManager(doc.NameTable);
                     ns.AddNamespace("w", "http://schemas.microsoft.com/office/word/2003/wordml");
 
@@ -219,14 +216,13 @@ namespace GalsaVio.Office2003
                                 counter++;
                                 if (word.DisplayStatusBar) word.StatusBar = counter.ToString();
 
-                                string s = w;
                                 // Only words strictly longer than the prefix qualify, so the
                                 // fragment itself is never offered; ToLower on both sides makes
                                 // the prefix test case-insensitive, while the stored word keeps
                                 // its own case.
-                                if (s.Length > lenStr && s.ToLower().Substring(0, lenStr) == strLow && !alist.Contains(s)) 
+                                if (w.Length > lenStr && w.ToLower().Substring(0, lenStr) == strLow && !alist.Contains(w)) 
                                 {
-                                    alist.Add(s);
+                                    alist.Add(w);
                                     alistCount ++;
                                 }
                             }
