@@ -29,7 +29,7 @@ Public Class FWform
 
         'get all Outlook address lists
         Dim AddressList As AddressList
-        For Each AddressList In DirectCast(NmSpace.AddressLists, Microsoft.Office.Interop.Outlook.AddressLists)
+        For Each AddressList In NmSpace.AddressLists
             AddressLists.Items.Add(AddressList.Name)
         Next
 
@@ -221,7 +221,7 @@ Public Class FWform
 
         ' The combo is sorted, so its index does not match Outlook's order; the list is looked up
         ' by its name instead.
-        For Each AddressEntry In DirectCast(NmSpace.AddressLists(AddressLists.Items(AddressLists.SelectedIndex)), Microsoft.Office.Interop.Outlook.AddressList).AddressEntries
+        For Each AddressEntry In NmSpace.AddressLists(AddressLists.Items(AddressLists.SelectedIndex)).AddressEntries
 
             AddressEntryLine = AddressEntriesTable.NewRow()
 
@@ -250,27 +250,27 @@ Public Class FWform
     End Sub
 
     Private Sub AddAddress(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AddButton.Click
-        Dim DNspace As New System.Collections.ArrayList()
-        Dim Adrss As String
+        Dim Recipients As New System.Collections.ArrayList()
+        Dim Recipient As String
         Dim Recips() As String
 
-        For Each Adrss In RecipientsList.Lines
-            If (Adrss <> String.Empty) And (Adrss IsNot Nothing) Then
-                DNspace.Add(Adrss)
+        For Each Recipient In RecipientsList.Lines
+            If (Recipient <> String.Empty) And (Recipient IsNot Nothing) Then
+                Recipients.Add(Recipient)
             End If
         Next
 
         ' Column 0 is Address, the first column added to the table, so the selected row's address
         ' is appended; an empty list has no current row and adds nothing.
         If AddressEntries.CurrentRowIndex < 0 Then Exit Sub
-        DNspace.Add(AddressEntries.Item(AddressEntries.CurrentRowIndex, 0).ToString())
+        Recipients.Add(AddressEntries.Item(AddressEntries.CurrentRowIndex, 0).ToString())
 
         ' ReDim with Count gives Count + 1 slots, so the last slot shows as an empty trailing
         ' line; two kept lines plus the new one give a four-slot array. It is set to an empty
         ' string, as Mono's TextBox takes no Nothing among its lines.
-        ReDim Recips(DNspace.Count)      'redim dynamic array without preserving data
-        DNspace.ToArray(Type.GetType("System.String")).CopyTo(Recips, 0)
-        Recips(DNspace.Count) = String.Empty
+        ReDim Recips(Recipients.Count)      'redim dynamic array without preserving data
+        Recipients.ToArray(GetType(String)).CopyTo(Recips, 0)
+        Recips(Recipients.Count) = String.Empty
 
         RecipientsList.Lines = Recips
 
