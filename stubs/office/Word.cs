@@ -197,7 +197,6 @@ namespace Microsoft.Office.Interop.Word
 		}
 
 		public int Count { get { return end - start; } }
-		public Range Last { get { return new Range(document, end - 1, end); } }
 
 		public IEnumerator GetEnumerator()
 		{
